@@ -1,0 +1,6 @@
+namespace AutomationClassLibrary.globalClasses {
+    public class reports {
+        public reports() {
+        }
+    }
+}

@@ -75,7 +75,7 @@ namespace AutomationSocketServer
             private static void ManualSensorsSnapsTimer_Elapsed(object sender, System.Timers.ElapsedEventArgs e)
             {
                 ManualSensorsSnapsTimer.Stop();
-                string[] allfiles = Directory.GetFiles(ManualSensorsSnapsPath);
+                string[] allfiles = Directory.GetFiles(LocalPath(ManualSensorsSnapsPath));
                 int i = 0;
                 foreach (string file in allfiles)
                 {
@@ -84,10 +84,10 @@ namespace AutomationSocketServer
                         Console.Write("\nManual Input Sensors Snaps.\nPlease Wiat....\ndo not Stop the program !!!!\n");
 
 
-                    if (System.IO.File.Exists(Application.StartupPath + "\\" + file))
+                    if (System.IO.File.Exists(LocalPath(Application.StartupPath + "\\" + file)))
                     {
                         Console.Write(i + " - " + file);
-                        string FileName = Application.StartupPath + "\\" + file;
+                        string FileName = LocalPath(Application.StartupPath + "\\" + file);
                         string m_Contents = File.ReadAllText(FileName, Encoding.Default);
                         m_Contents = "<DocumentElement>" + m_Contents + "</DocumentElement>";
                         bool retdata = WriteData(m_Contents);
@@ -95,7 +95,7 @@ namespace AutomationSocketServer
                         {
                             try
                             {
-                                File.Move(file, ManualSensorsSnapsPath + "\\backup\\" + Guid.NewGuid().ToString());
+                                File.Move(file, LocalPath(ManualSensorsSnapsPath + "\\backup\\" + Guid.NewGuid().ToString()));
                                 Console.Write(" ok..\n");
                             }
                             catch
@@ -111,6 +111,12 @@ namespace AutomationSocketServer
                         Console.Write("end of manual process !\n\n");
                 }
                 ManualSensorsSnapsTimer.Start();
+            }
+
+            // System.IO on Mono takes a backslash as part of a name; this makes it the platform's separator.
+            private static string LocalPath(string path)
+            {
+                return path.Replace('\\', System.IO.Path.DirectorySeparatorChar);
             }
 
             private static void initializeEnd()
@@ -186,6 +192,9 @@ namespace AutomationSocketServer
                         if (ipHostInfo.AddressList[ii].ToString().Equals(ip))
                             ipAddress = ipHostInfo.AddressList[ii];
                     }
+                    // The host's address list leaves out the loopback address, which the setting may name.
+                    if (ip.Equals(IPAddress.Loopback.ToString()))
+                        ipAddress = IPAddress.Loopback;
                     IPEndPoint localEndPoint = new IPEndPoint(ipAddress, Port);
 
                     listener = new Socket(AddressFamily.InterNetwork,

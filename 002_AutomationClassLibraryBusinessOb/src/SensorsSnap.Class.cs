@@ -72,7 +72,7 @@ namespace AutomationClassLibrary.BusinessObjects
             // is never saved.
             if (Filter != 0)
             {
-                double sMax = ReadMax(_Fields.Controller.Id, _Fields.Pin);
+                double sMax = ReadMax(_Fields.Controller.Id, _Fields.Pin, "", "", application);
                 double sMin = sMax - Filter;
                 double sPlus = sMax + Filter;
 
@@ -151,7 +151,7 @@ namespace AutomationClassLibrary.BusinessObjects
             double Filter = S.Fields.Filter;
             if (Filter != 0)
             {
-                double sMax = ReadMax(_Fields.Controller.Id, _Fields.Pin);
+                double sMax = ReadMax(_Fields.Controller.Id, _Fields.Pin, "", "", application);
                 double sMin = sMax - Filter;
                 double sPlus = sMax + Filter;
 

@@ -52,7 +52,7 @@ namespace AutomationClassLibrary.Tests
             Assert.Equal(decision.Fields.CodeC, read.Fields.CodeC);
             Assert.Contains(decision.Fields.CodeC, new ProData().ReadZoomExec());
             Assert.Contains(decision.Fields.Description, new ProData().ReadZoomDescription());
-            Assert.Equal(1, new ProData("%").ReadZoom("").Select("Id = '" + decision.Fields.Id + "'").Length);
+            Assert.Single(new ProData("%").ReadZoom("").Select("Id = '" + decision.Fields.Id + "'"));
 
             new ProData().ExecDesition("", typeof(ProData).Assembly.Location, "");
             Plant.Ok(new Auxiliary().ReadFromRelation(relation));

@@ -17,6 +17,11 @@ namespace AutomationSocketServer.Tests
             return "<DocumentElement>" + string.Concat(rows) + "</DocumentElement>" + Eof;
         }
 
+        static string At(int minutes)
+        {
+            return "<RegDateTime>" + DateTime.Now.AddMinutes(minutes).ToString("yyyy-MM-dd HH:mm:ss") + "</RegDateTime>";
+        }
+
         [Fact]
         public void ServerStartsWithItsSettingsAndMakesItsFolders()
         {
@@ -40,7 +45,7 @@ namespace AutomationSocketServer.Tests
             try
             {
                 using (var server = new Server())
-                    Assert.Equal("True" + Eof, server.Send(Document(Server.Row("SensorsSnaps", plant.Id, plant.Pin, "215.5"), Server.Row("SensorsSnaps", plant.Id, plant.Pin, "321"))));
+                    Assert.Equal("True" + Eof, server.Send(Document(Server.Row("SensorsSnaps", plant.Id, plant.Pin, "215.5", At(-2)), Server.Row("SensorsSnaps", plant.Id, plant.Pin, "321", At(-1)))));
                 Assert.Equal(2, new Sensors().GetSensorStats(plant.Id, plant.Pin).Rows[0]["CountId"]);
                 Assert.Equal(21.55, new Sensors().GetSensorStats(plant.Id, plant.Pin).Rows[0]["MinValue"]);
                 Assert.Equal(1, new SensorsSnap().ReadMax(plant.Id, plant.Pin, Alarm: true));

@@ -25,7 +25,7 @@ namespace AutomationClassLibrary.Tests
         public string Id { get { return Controller.Fields.Id; } }
         public string Pin { get { return SensorPin.Fields.name; } }
 
-        public Plant(string calibration = Tenth, double filter = 0, FilPin block = null, string theme = "1")
+        public Plant(string calibration = Tenth, double filter = 0, FilPin block = null)
         {
             string tag = Guid.NewGuid().ToString("N").Substring(0, 8);
             if (block == null)
@@ -54,7 +54,7 @@ namespace AutomationClassLibrary.Tests
             Sensor.Fields.Controller.Id = Id;
             Sensor.Fields.SensorType.Id = Type.Fields.Id;
             Sensor.Fields.Pin.id = SensorPin.Fields.id;
-            Sensor.Fields.Theme.id = theme;
+            Sensor.Fields.Theme.id = "1";
             Sensor.Fields.Filter = filter;
             Sensor.Fields.Alarm = Over30;
             Sensor.Fields.SLeft = 20; Sensor.Fields.STop = 40; Sensor.Fields.SWidth = 200; Sensor.Fields.SHeight = 100;

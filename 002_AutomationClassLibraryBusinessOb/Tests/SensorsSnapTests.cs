@@ -103,7 +103,7 @@ namespace AutomationClassLibrary.Tests
         public void DashboardShowsTheBlocksSensorsAndRelays()
         {
             var plant = new Plant();
-            var second = new Plant(block: plant.Block, theme: "1");
+            var second = new Plant(block: plant.Block);
             second.Sensor.Fields.SLeft = 20;
             second.Sensor.Fields.STop = 200;
             Plant.Ok(second.Sensor.Update());

@@ -120,11 +120,7 @@ namespace SqlServerStandIn
 
         public override int ExecuteNonQuery() { return Sqlite().ExecuteNonQuery(); }
 
-        public override object ExecuteScalar()
-        {
-            using (DbDataReader reader = ExecuteDbDataReader(CommandBehavior.Default))
-                return reader.Read() ? reader.GetValue(0) : null;
-        }
+        public override object ExecuteScalar() { return Sqlite().ExecuteScalar(); }
 
         /// <summary>
         /// Reads every row first, so that each column gets the type of its values: SQLite types each
@@ -149,9 +145,7 @@ namespace SqlServerStandIn
                     if (values.Count > 0 && values.All(v => v is long || v is int || v is double))
                         type = values.Any(v => v is double) ? typeof(double)
                              : values.All(v => !(v is long) || ((long)v >= int.MinValue && (long)v <= int.MaxValue)) ? typeof(int) : typeof(long);
-                    string name = reader.GetName(i);
-                    while (table.Columns.Contains(name)) name += "1";
-                    table.Columns.Add(name, type);
+                    table.Columns.Add(reader.GetName(i), type);
                 }
                 foreach (object[] row in rows) table.Rows.Add(row);
             }

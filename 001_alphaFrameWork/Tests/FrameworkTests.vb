@@ -6,6 +6,7 @@ Public Class FrameworkTests
         Public Property Id As String = "a'%"
         Public Property Description As String = "a'%"
         Public Property Relation As String = Nothing
+        Public Property Comments As String = ""
         Public Property Count As Double = 1
     End Class
 
@@ -31,7 +32,9 @@ Public Class FrameworkTests
         Dim Data As New datalayer()
         Dim Id As String = Guid.NewGuid().ToString()
         Assert.True(Data.ExecuteNonQuery("Insert Into Controllers (Id, Description, Block) Values ('" & Id & "', 'a''b', 'b1')"))
+        Assert.True(Data.ExecuteNonQuery("Insert Into Controllers (Id, Description, Comments, Block) Values ('" & Guid.NewGuid().ToString() & "', 'x', '', 'b1')"))
         Dim Found As DataTable = Data.ReadDataTable("SELECT Id FROM Controllers Where " & Framework.WhereFunc(New Template(), "Controllers") & Framework.WhereFuncF("[Block]", "b1"))
+        Assert.Equal(1, Found.Rows.Count)
         Assert.Equal(Id, Found.Rows(0)("Id"))
         Assert.Equal(0, Data.ReadDataTable("SELECT Id FROM Controllers Where " & Framework.WhereFunc(New Template(), "Controllers") & Framework.WhereFuncF("[Block]", "b2")).Rows.Count)
     End Sub

@@ -44,14 +44,14 @@ Public Class AlphaFramework
 
     ''' <summary>
     ''' Any of the model's text fields that matches its text, qualified by the table:
-    ''' "(Table.[Id] Like '%' Or Table.[Description] Like '%')". Null fields are left out.
+    ''' "(Table.[Id] Like '%' Or Table.[Description] Like '%')". Null and blank fields are left out.
     ''' </summary>
     Public Function WhereFunc(Fields As Object, Table As String, Optional Exact As Boolean = False) As String
         Dim Conditions As New List(Of String)
         For Each Field As Reflection.PropertyInfo In Fields.GetType().GetProperties()
             If Field.PropertyType IsNot GetType(String) Then Continue For
             Dim Value As String = CStr(Field.GetValue(Fields, Nothing))
-            If Value IsNot Nothing Then Conditions.Add(Table & ".[" & Field.Name & "]" & Condition(Value, Exact))
+            If Value <> "" Then Conditions.Add(Table & ".[" & Field.Name & "]" & Condition(Value, Exact))
         Next
         Return "(" & String.Join(" Or ", Conditions) & ")"
     End Function

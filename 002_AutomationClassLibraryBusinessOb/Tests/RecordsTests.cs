@@ -43,7 +43,7 @@ namespace AutomationClassLibrary.Tests
             string relation = "Decision " + Guid.NewGuid();
             var decision = new ProData();
             decision.Fields.Description = "Note " + relation;
-            decision.Fields.CodeC = "public class TalviNoClass { public string main(double v) { var a = new AutomationClassLibrary.BusinessObjects.Auxiliary(); a.Fields.Relation = \"" + relation + "\"; return a.Insert(); } }";
+            decision.Fields.CodeC = "public class TalviNoClass { public string main(double v) { var a = new AutomationClassLibrary.BusinessObjects.Auxiliary(); a.Fields.Relation = \"" + relation + "\" + new string('*', 3); return a.Insert(); } }";
             decision.Fields.DefStatus = "1";
             decision.Fields.Serial = "1";
             Plant.Ok(decision.Insert());
@@ -55,7 +55,7 @@ namespace AutomationClassLibrary.Tests
             Assert.Single(new ProData("%").ReadZoom("").Select("Id = '" + decision.Fields.Id + "'"));
 
             new ProData().ExecDesition("", typeof(ProData).Assembly.Location, "");
-            Plant.Ok(new Auxiliary().ReadFromRelation(relation));
+            Plant.Ok(new Auxiliary().ReadFromRelation(relation + "***"));
 
             decision.Fields.DefStatus = "0";
             Plant.Ok(decision.Update());

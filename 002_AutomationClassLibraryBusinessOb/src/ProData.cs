@@ -314,7 +314,7 @@ namespace AutomationClassLibrary.BusinessObjects
 
                 List<string> ls = new List<string>();
                 for (int i = 0; i < dt.Rows.Count; i++)
-                    ls.Add(dt.Rows[i][0].ToString());
+                    ls.Add(dt.Rows[i][0].ToString().Replace("`", "'"));
 
                 return ls;
             }

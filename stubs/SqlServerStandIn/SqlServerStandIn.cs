@@ -1,5 +1,5 @@
 // Stand-in for SQL Server, which these machines lack. An ADO.NET provider registered in the config
-// file under the SQL Server provider's name ("System.Data.SqlClient"): each catalog named by
+// file as "SqlServerStandIn" and chosen by the setting SqlClientProvider: each catalog named by
 // "Initial Catalog" is a SQLite database file (Mono.Data.Sqlite) in the folder of the setting
 // SqlServerStandIn.Folder, made from the schema script of the setting SqlServerStandIn.Schema when it
 // is new. The T-SQL that the project sends (TOP n, TOP(n), GETDATE(), DATEDIFF(s, a, b), joins whose

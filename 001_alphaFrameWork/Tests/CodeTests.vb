@@ -5,6 +5,8 @@ Public Class CodeTests
         Dim Code As New Code()
         Assert.Equal("21", Code.RunFunction("public class TalviNoClass { public double main(double v, double s) { return v * 2 + s; } }", 10, 1))
         Assert.Equal("5", Code.RunFunction("public class TalviNoClass { public double main(double v) { return v / 2; } }", 10))
+        ' Without BO and EXE no empty reference name goes to the compiler, whatever files the current folder holds.
+        Assert.False(Code.ReferenceSection(New CodeDom.Compiler.CompilerParameters(), "", "").ReferencedAssemblies.Contains(""))
     End Sub
 
     <Fact>

@@ -60,12 +60,12 @@ Public Class Code
 
         Try
             ' Only BO is guarded, so a path Dir rejects here is skipped rather than raised.
-            If Dir(BO).Length > 0 Then
+            If BO.Length > 0 AndAlso Dir(BO).Length > 0 Then
                 objCompilerParametrs.ReferencedAssemblies.Add(BO)
             End If
         Catch ex As Exception
         End Try
-        If Dir(EXE).Length > 0 Then objCompilerParametrs.ReferencedAssemblies.Add(EXE)
+        If EXE.Length > 0 AndAlso Dir(EXE).Length > 0 Then objCompilerParametrs.ReferencedAssemblies.Add(EXE)
         ' Plain file names are resolved against the current directory, not the program folder.
         If Dir("alphaFrameWork.dll").Length > 0 Then objCompilerParametrs.ReferencedAssemblies.Add("alphaFrameWork.dll")
         If Dir("templates.dll").Length > 0 Then objCompilerParametrs.ReferencedAssemblies.Add("templates.dll")

@@ -1,5 +1,6 @@
 using System;
 using System.Drawing;
+using System.Globalization;
 using System.IO;
 using AutomationClassLibrary.BusinessObjects;
 using Xunit;
@@ -93,6 +94,15 @@ namespace AutomationClassLibrary.Tests
         public static void Ok(string result)
         {
             Assert.Equal("", result);
+        }
+
+        /// <summary>Runs the action under the Greek culture, whose decimal separator is a comma.</summary>
+        public static void Greek(Action action)
+        {
+            CultureInfo culture = CultureInfo.CurrentCulture;
+            CultureInfo.CurrentCulture = new CultureInfo("el-GR");
+            try { action(); }
+            finally { CultureInfo.CurrentCulture = culture; }
         }
 
         public static byte[] Picture(int width, int height, Color colour)

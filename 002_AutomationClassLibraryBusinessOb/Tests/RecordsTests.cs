@@ -19,11 +19,13 @@ namespace AutomationClassLibrary.Tests
             record.Fields.ValueDateTime = new DateTime(2026, 5, 6, 7, 8, 9);
             Plant.Ok(record.Insert());
             record.Fields.ValueString = "text";
-            Plant.Ok(record.Update());
+            record.Fields.ValueNumber = 2.5;
+            Plant.Greek(() => Plant.Ok(record.Update()));
 
             var read = new Auxiliary();
             Plant.Ok(read.Read(record.Fields.Id));
             Assert.Equal("text", read.Fields.ValueString);
+            Assert.Equal(2.5, read.Fields.ValueNumber);
             Assert.Equal(new DateTime(2026, 5, 6, 7, 8, 9), read.Fields.ValueDateTime);
             var related = new Auxiliary();
             Plant.Ok(related.ReadFromRelation(relation));

@@ -41,8 +41,8 @@ namespace AutomationClassLibrary.Tests
             var plant = new Plant();
             string pin = plant.RelayPin.Fields.name;
             DateTime now = DateTime.Now;
-            plant.State("0", now.AddMinutes(-3));
             plant.State("1", now.AddMinutes(-2));
+            plant.State("0", now.AddMinutes(-3));
             plant.State("1", now.AddMinutes(-1));
             var states = new RelaysSnaps();
             Assert.Equal("1", states.ReadMax(plant.Id, pin));
@@ -54,20 +54,40 @@ namespace AutomationClassLibrary.Tests
             Plant.Ok(update.Read(latest));
             Assert.Equal(plant.Controller.Fields.Description, update.Fields.Controller.Description);
             update.Fields.Value = "0";
-            Plant.Ok(update.Update());
+            update.Fields.ms = 2.5;
+            Plant.Greek(() => Plant.Ok(update.Update()));
             Assert.Equal("0", states.ReadMax(plant.Id, pin));
-            Assert.Equal(0, Convert.ToInt16(states.ReadZoomMaxFromController(plant.Id, "").Rows[0]["Value"]));
-            Assert.Equal(pin, states.ReadZoomMax(plant.Block.Fields.id, now).Rows[0]["Pin"]);
+            var other = new RelaysSnaps();
+            other.Fields.Controller.Id = "other";
+            other.Fields.Pin = pin;
+            other.Fields.Value = "1";
+            other.Fields.RegDateTime = now.AddMinutes(-1);
+            Plant.Ok(other.Insert());
+            Assert.Equal(0, Convert.ToInt16(Assert.Single(states.ReadZoomMaxFromController(plant.Id, "").Rows.Cast<DataRow>())["Value"]));
+            Assert.Equal(pin, Assert.Single(states.ReadZoomMax(plant.Block.Fields.id, now).Rows.Cast<DataRow>())["Pin"]);
 
             Assert.Equal(new double[] { 0, 1, 0 }, states.ReadSnaps(now, plant.Id, pin, 5).Rows.Cast<DataRow>().Select(r => (double)r["Value"]));
             Assert.Equal(new double[] { 0, 1, 0 }, states.ReadSnapsTime(now.AddSeconds(-30), plant.Id, pin, 60, 3).Rows.Cast<DataRow>().Select(r => (double)r["Value"]));
             DataTable averages = states.ReadSnapsAvr(now, plant.Id, pin, 60, 3);
             Assert.Equal(1 / 3.0, (double)averages.Rows[0]["Value"], 6);
             Assert.Equal(1 / 3.0, (double)averages.Rows[1]["Value"], 6);
+            Assert.Equal(0, (double)states.ReadSnapsAvr(now, plant.Id, pin, 60, 1).Rows[1]["Value"]);
             DataTable stats = states.ReadSnapsAvg(now, plant.Id, new List<string> { pin }, 60, 3);
             Assert.Equal(new[] { "Average Median (1th value)", "Average Mode (more often value)", "Average range (Max - Min)", "Max", "Min" },
                 stats.Rows.Cast<DataRow>().Select(r => r["Description"].ToString()));
-            Assert.Equal(new double[] { 0, 1, 1, 1, 0 }, stats.Rows.Cast<DataRow>().Select(r => (double)r["Period"]));
+            Assert.Equal(new double[] { 0, 0, 1, 1, 0 }, stats.Rows.Cast<DataRow>().Select(r => (double)r["Period"]));
+            Assert.Equal(1, (double)states.ReadSnapsAvg(now, plant.Id, new List<string> { pin }, 60, 2).Rows[0]["Period"]);
+
+            string application = "App" + Guid.NewGuid().ToString("N").Substring(0, 8);
+            var failed = new RelaysSnaps();
+            failed.Fields.Id = Guid.NewGuid().ToString();
+            failed.Fields.Controller.Id = plant.Id;
+            failed.Fields.Pin = pin;
+            failed.Fields.Value = "1";
+            failed.Fields.ms = double.NaN;
+            Assert.NotEqual("", failed.Insert(application));
+            failed.Fields.ms = 100;
+            Plant.Ok(failed.Insert(application));
 
             var list = new RelaysSnaps("%");
             list.Fields.Controller.Id = plant.Id;

@@ -88,8 +88,8 @@ namespace AutomationClassLibrary.Tests
             Assert.Equal(10.0, stats["MinValue"]);
             Assert.Equal(22.1667, (double)stats["AvgValue"], 4);
             Assert.Equal(31.5, stats["MaxValue"]);
-            Assert.Equal("01/03/26</br>01:00.05", stats["MinDateTime"]);
-            Assert.Equal("02/03/26</br>02:00.06", stats["MaxDateTime"]);
+            Assert.Equal("01/03/26</br>13:00.05", stats["MinDateTime"]);
+            Assert.Equal("02/03/26</br>14:00.06", stats["MaxDateTime"]);
             Assert.Equal(0, new Sensors().GetSensorStats(plant.Id, "none").Rows.Count);
         }
     }

@@ -50,6 +50,10 @@ namespace AutomationClassLibrary.Tests
             Assert.Equal("Error Calibration", plant.Record(1, DateTime.Now));
             Assert.Equal(Plant.NotFound, plant.Record(1, DateTime.Now, "none"));
             Assert.Equal(0, new Sensors().GetSensorStats(plant.Id, plant.Pin).Rows.Count);
+
+            var text = new Plant("public class TalviNoClass { public string main(double value, double ms) { return \"n/a\"; } }");
+            Assert.Equal("Error Calibration", text.Record(1, DateTime.Now));
+            Assert.Equal(0, new Sensors().GetSensorStats(text.Id, text.Pin).Rows.Count);
         }
 
         [Fact]
@@ -86,7 +90,9 @@ namespace AutomationClassLibrary.Tests
             DataTable averages = snaps.ReadSnapsAvr(now, plant.Id, plant.Pin, 60, 3);
             Assert.InRange((double)averages.Rows[0]["Value"], 20, 35);
             Assert.Equal(80 / 3.0, (double)averages.Rows[1]["Value"], 6);
+            Assert.Equal(25, (double)snaps.ReadSnapsAvr(now, plant.Id, plant.Pin, 60, 1).Rows[1]["Value"]);
             Assert.Equal(new double[] { 25, 35, 15, 35, 20 }, Values(snaps.ReadSnapsAvg(now, plant.Id, new List<string> { plant.Pin }, 60, 3), "Period"));
+            Assert.Equal(35, (double)snaps.ReadSnapsAvg(now, plant.Id, new List<string> { plant.Pin }, 60, 2).Rows[0]["Period"]);
 
             string id = snaps.ReadMaxId(plant.Id, plant.Pin, now);
             var read = new SensorsSnap();
@@ -97,6 +103,14 @@ namespace AutomationClassLibrary.Tests
             Assert.Equal(3, list.ReadZoom("").Rows.Count);
             Plant.Ok(new SensorsSnap().Delete(id));
             Assert.Equal(Plant.NotFound, new SensorsSnap().Read(id));
+
+            Plant.Ok(plant.Record(200, now.AddMinutes(-0.5)));
+            Assert.Equal(20, (double)snaps.ReadSnapsAvg(now, plant.Id, new List<string> { plant.Pin }, 60, 3).Rows[1]["Period"]);
+            var other = new Plant();
+            other.Sensor.Fields.Pin.id = plant.SensorPin.Fields.id;
+            Plant.Ok(other.Sensor.Update());
+            Plant.Ok(other.Record(500, now.AddMinutes(-0.5), plant.Pin));
+            Assert.Equal(new double[] { 20 }, Values(snaps.ReadZoomMax(plant.Block.Fields.id, now)));
         }
 
         [Fact]

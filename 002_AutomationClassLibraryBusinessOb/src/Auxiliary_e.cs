@@ -71,7 +71,7 @@ namespace AutomationClassLibrary.BusinessObjects
 				"Description = '" + _Fields.Description.Replace("'","`") + "', " +
 				"Relation = '" + (_Fields.Relation ?? "").Replace("'", "`") + "', " +
 				"ValueString = '" + _Fields.ValueString.Replace("'","`") + "', " +
-				"ValueNumber = " + _Fields.ValueNumber.ToString() + ", " +
+				"ValueNumber = " + _Fields.ValueNumber.ToString(System.Globalization.CultureInfo.InvariantCulture) + ", " +
 				"ValueDateTime = " + _DataLayer.dateMark() + _Fields.ValueDateTime.ToString("yyyy-MM-dd HH:mm:ss") + _DataLayer.dateMark() + 
 				" Where id = '" + 
                 SqlText(_Fields.Id) + "'";
@@ -97,9 +97,9 @@ namespace AutomationClassLibrary.BusinessObjects
 			for (int Cnt = 0; Cnt < dt.Rows.Count; Cnt ++)
 			{
 				_Fields.Id = dt.Rows[Cnt]["id"].ToString();
-				_Fields.Description = dt.Rows[Cnt]["Description"].ToString();
+				_Fields.Description = dt.Rows[Cnt]["Description"].ToString().Replace("`", "'");
 				_Fields.Relation = dt.Rows[Cnt]["Relation"].ToString();
-				_Fields.ValueString = dt.Rows[Cnt]["ValueString"].ToString();
+				_Fields.ValueString = dt.Rows[Cnt]["ValueString"].ToString().Replace("`", "'");
 				_Fields.ValueDateTime = (DateTime) dt.Rows[Cnt]["ValueDateTime"];
 				_Fields.ValueNumber = Convert.ToDouble(dt.Rows[Cnt]["ValueNumber"]);
 			}
@@ -120,9 +120,9 @@ namespace AutomationClassLibrary.BusinessObjects
                 for (int Cnt = 0; Cnt < dt.Rows.Count; Cnt++)
                 {
                     _Fields.Id = dt.Rows[Cnt]["id"].ToString();
-                    _Fields.Description = dt.Rows[Cnt]["Description"].ToString();
+                    _Fields.Description = dt.Rows[Cnt]["Description"].ToString().Replace("`", "'");
                     _Fields.Relation = dt.Rows[Cnt]["Relation"].ToString();
-                    _Fields.ValueString = dt.Rows[Cnt]["ValueString"].ToString();
+                    _Fields.ValueString = dt.Rows[Cnt]["ValueString"].ToString().Replace("`", "'");
                     _Fields.ValueDateTime = (DateTime)dt.Rows[Cnt]["ValueDateTime"];
                     _Fields.ValueNumber = Convert.ToDouble(dt.Rows[Cnt]["ValueNumber"]);
                 }

@@ -47,7 +47,7 @@ namespace AutomationClassLibrary.BusinessObjects
                 if (Update(application)) return true;
                 else
                 {
-                    Delete(_Fields.Id);
+                    Delete(_Fields.Id, application);
                     return false;
 
                 }
@@ -63,8 +63,8 @@ namespace AutomationClassLibrary.BusinessObjects
         public bool Update(string application)
         {
             // Comments and Description swap single quotes for backticks instead of doubling them,
-            // so a saved value can differ from what was typed. Intervals use the invariant culture
-            // so that 2.5 is written as 2.5 and not 2,5 under a Greek locale.
+            // and Read turns them back. Intervals use the invariant culture so that 2.5 is written
+            // as 2.5 and not 2,5 under a Greek locale.
             string SQLString = "Update Controllers Set "
                             + "Comments = '" + _Fields.Comments.Replace("'", "`") + "', "
                             + "Description = '" + _Fields.Description.ToString().Replace("'", "`") + "', "
@@ -77,11 +77,10 @@ namespace AutomationClassLibrary.BusinessObjects
                             + " Where id = '" + SqlText(_Fields.Id) + "'";
             if (_DataLayer.ExecuteNonQuery(SQLString,null, new TalvinoSqlServer().GetConnectionString(application), new TalvinoSqlServer().GetDatabaseEngine(application)))
             {
-                // The picture is sent as the @img parameter in a second statement. Its result is
-                // ignored, so Update reports success once the first statement works.
+                // The picture is sent as the @img parameter in a second statement, whose result
+                // Update reports.
                 SQLString = "Update Controllers Set Picture = @img  Where ID = '" + SqlText(_Fields.Id) + "'";
-                _DataLayer.ExecuteNonQuery(SQLString, _Fields.Picture, new TalvinoSqlServer().GetConnectionString(application), new TalvinoSqlServer().GetDatabaseEngine(application));
-                return true;
+                return _DataLayer.ExecuteNonQuery(SQLString, _Fields.Picture, new TalvinoSqlServer().GetConnectionString(application), new TalvinoSqlServer().GetDatabaseEngine(application));
             }
             else return false;
         }
@@ -89,12 +88,10 @@ namespace AutomationClassLibrary.BusinessObjects
         //-----------------------------------------------------------------------------------------
 
 
-        public bool Delete(string idToDelete)
+        public bool Delete(string idToDelete, string application = "")
         {
             string SQLString = "Delete From Controllers Where id = '" + SqlText(idToDelete) + "'";
-            // Runs with an empty connection string and engine, not the application-specific ones
-            // used by Insert and Update.
-            return _DataLayer.ExecuteNonQuery(SQLString,null , "","");
+            return _DataLayer.ExecuteNonQuery(SQLString,null , new TalvinoSqlServer().GetConnectionString(application), new TalvinoSqlServer().GetDatabaseEngine(application));
         }
 
         //-----------------------------------------------------------------------------------------
@@ -122,8 +119,8 @@ namespace AutomationClassLibrary.BusinessObjects
             {
                 //F i e l d s
                 _Fields.Id = dt.Rows[i]["id"].ToString();
-                _Fields.Description = dt.Rows[i]["Description"].ToString();
-                _Fields.Comments = dt.Rows[i]["Comments"].ToString();
+                _Fields.Description = dt.Rows[i]["Description"].ToString().Replace("`", "'");
+                _Fields.Comments = dt.Rows[i]["Comments"].ToString().Replace("`", "'");
                 // Only the Block key is stored, so the key also fills the block name.
                 _Fields.Block.id = dt.Rows[i]["Block"].ToString();
                 _Fields.Block.name = dt.Rows[i]["Block"].ToString();

@@ -15,7 +15,7 @@ namespace AutomationClassLibrary.BusinessObjects
 
             ImageHandler NIM = new ImageHandler();
             NIM.ByteArrayToCurrentBitmap(fp.Fields.picture);
-            NIM.InsertText("(" + DateTime.Now.ToString("ddd dd MMM yyyy hh:mm:ss)"), 10, 10, "Courier New", 16, "Bold", "Black", "");
+            NIM.InsertText("(" + DateTime.Now.ToString("ddd dd MMM yyyy HH:mm:ss)"), 10, 10, "Courier New", 16, "Bold", "Black", "");
 
             Sensors se = new Sensors();
             SensorsSnap ss = new SensorsSnap();

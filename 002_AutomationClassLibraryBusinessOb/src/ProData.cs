@@ -274,7 +274,7 @@ namespace AutomationClassLibrary.BusinessObjects
                 for (int i = 0; i < dt.Rows.Count; i++)
                 {
                     _fields.Id = dt.Rows[0]["Id"].ToString();
-                    _fields.Description = dt.Rows[0]["Description"].ToString();
+                    _fields.Description = dt.Rows[0]["Description"].ToString().Replace("`", "'");
                     _fields.CodeC = dt.Rows[0]["CodeC"].ToString().Replace("`", "'");
                     _fields.DefStatus = dt.Rows[0]["DefStatus"].ToString();
                     _fields.Serial = dt.Rows[0]["Serial"].ToString();
@@ -335,7 +335,7 @@ namespace AutomationClassLibrary.BusinessObjects
 
                 List<string> ls = new List<string>();
                 for (int i = 0; i < dt.Rows.Count; i++)
-                    ls.Add(dt.Rows[i][0].ToString());
+                    ls.Add(dt.Rows[i][0].ToString().Replace("`", "'"));
 
                 return ls;
             }

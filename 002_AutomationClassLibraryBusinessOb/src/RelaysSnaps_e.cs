@@ -60,9 +60,7 @@ namespace AutomationClassLibrary.BusinessObjects
 				}
 				else
 				{
-					// This Delete uses empty connection arguments, not those for Application, so
-					// it may reach a different database than the insert did.
-					Delete(_Fields.Id);
+					Delete(_Fields.Id, Application);
 					return false;
 				}
 			}
@@ -79,17 +77,17 @@ namespace AutomationClassLibrary.BusinessObjects
 				"RegDateTime = " + _DataLayer.dateMark() + _Fields.RegDateTime.ToString("yyyy-MM-dd HH:mm:ss") + _DataLayer.dateMark() + ", " +
 				"Pin = '" + SqlText(_Fields.Pin.ToString()) + "', " +
 				"[Value] = '" + SqlText(_Fields.Value.ToString()) + "', " +
-				"ms = " + _Fields.ms.ToString() + ", " +
-				"replays = " + _Fields.replays.ToString() + 
+				"ms = " + _Fields.ms.ToString(System.Globalization.CultureInfo.InvariantCulture) + ", " +
+				"replays = " + _Fields.replays.ToString(System.Globalization.CultureInfo.InvariantCulture) + 
                 " Where id = '" + 
 				SqlText(_Fields.Id) + "'";
 			return _DataLayer.ExecuteNonQuery(strQry, null, new TalvinoSqlServer().GetConnectionString(Application), new TalvinoSqlServer().GetDatabaseEngine(Application));
 		}
 
-		public bool Delete(string idToDelete)
+		public bool Delete(string idToDelete, string Application = "")
 		{
 			string strQry = "Delete From RelaysSnaps Where id = '" + SqlText(idToDelete) + "'";
-			return _DataLayer.ExecuteNonQuery(strQry,null,"","");
+			return _DataLayer.ExecuteNonQuery(strQry,null,new TalvinoSqlServer().GetConnectionString(Application),new TalvinoSqlServer().GetDatabaseEngine(Application));
 		}
 
 		/// <summary>
@@ -145,25 +143,25 @@ namespace AutomationClassLibrary.BusinessObjects
 
 		/// <summary>
 		/// Returns the latest reading per pin for one controller. The inner query finds the newest
-		/// RegDateTime for each pin. The outer join gets the full row back by matching that time
-		/// and pin. If two rows share the same time for a pin, both are returned.
+		/// RegDateTime for each pin. The outer join gets the full row back by matching that
+		/// controller, time and pin. If two rows of the controller share the same time for a pin,
+		/// both are returned.
 		/// </summary>
 		public System.Data.DataTable ReadZoomMaxFromController(string controller, string Application)
 		{
 			string strQry = "SELECT RelaysSnaps_1.Controller, " +
                 "                RelaysSnaps_1.Pin, " +
                 "                RelaysSnaps_1.[Value], RelaysSnaps_1.ms, RelaysSnaps_1.replays " +
-                "       FROM (SELECT RelaysSnaps.Pin, " +
+                "       FROM (SELECT RelaysSnaps.Controller, RelaysSnaps.Pin, " +
                 "               MAX(RelaysSnaps.RegDateTime) AS RegDateTime " +
                 "               FROM RelaysSnaps LEFT OUTER JOIN Controllers ON RelaysSnaps.Controller = Controllers.Id " +
-                "               WHERE (Controllers.Id = '"+ SqlText(controller) + "') GROUP BY RelaysSnaps.Controller, RelaysSnaps.Pin) AS MAXRelaysSnap LEFT OUTER JOIN RelaysSnaps AS RelaysSnaps_1 ON MAXRelaysSnap.RegDateTime = RelaysSnaps_1.RegDateTime AND MAXRelaysSnap.Pin = RelaysSnaps_1.Pin";
+                "               WHERE (Controllers.Id = '"+ SqlText(controller) + "') GROUP BY RelaysSnaps.Controller, RelaysSnaps.Pin) AS MAXRelaysSnap LEFT OUTER JOIN RelaysSnaps AS RelaysSnaps_1 ON MAXRelaysSnap.Controller = RelaysSnaps_1.Controller AND MAXRelaysSnap.RegDateTime = RelaysSnaps_1.RegDateTime AND MAXRelaysSnap.Pin = RelaysSnaps_1.Pin";
 			return _DataLayer.ReadDataTable(strQry, new TalvinoSqlServer().GetConnectionString(Application),new TalvinoSqlServer().GetDatabaseEngine(Application)); 
 		}
 
 		/// <summary>
 		/// Same latest-per-pin lookup as ReadZoomMaxFromController, but across every controller in
-		/// a block and only up to the given time. The outer join matches on time and pin only, so
-		/// two controllers with identical timestamps on the same pin can match each other's rows.
+		/// a block and only up to the given time.
 		/// </summary>
 		public System.Data.DataTable ReadZoomMax(string block, DateTime dt)
 		{
@@ -171,10 +169,10 @@ namespace AutomationClassLibrary.BusinessObjects
 			string strQry = "SELECT RelaysSnaps_1.Controller, " +
 				                "                RelaysSnaps_1.Pin, " +
 				                "                RelaysSnaps_1.[Value], RelaysSnaps_1.ms, RelaysSnaps_1.replays " +
-				                "       FROM (SELECT RelaysSnaps.Pin, " +
+				                "       FROM (SELECT RelaysSnaps.Controller, RelaysSnaps.Pin, " +
 				                "               MAX(RelaysSnaps.RegDateTime) AS RegDateTime " +
 				                "               FROM RelaysSnaps LEFT OUTER JOIN Controllers ON RelaysSnaps.Controller = Controllers.Id " +
-				                "               WHERE (Controllers.Block = '"+ SqlText(block) + "' And RelaysSnaps.RegDateTime <= " + dm + dt.ToString("yyyy-MM-dd HH:mm:ss") + dm + ") GROUP BY RelaysSnaps.Controller, RelaysSnaps.Pin) AS MAXRelaysSnap LEFT OUTER JOIN RelaysSnaps AS RelaysSnaps_1 ON MAXRelaysSnap.RegDateTime = RelaysSnaps_1.RegDateTime AND MAXRelaysSnap.Pin = RelaysSnaps_1.Pin";
+				                "               WHERE (Controllers.Block = '"+ SqlText(block) + "' And RelaysSnaps.RegDateTime <= " + dm + dt.ToString("yyyy-MM-dd HH:mm:ss") + dm + ") GROUP BY RelaysSnaps.Controller, RelaysSnaps.Pin) AS MAXRelaysSnap LEFT OUTER JOIN RelaysSnaps AS RelaysSnaps_1 ON MAXRelaysSnap.Controller = RelaysSnaps_1.Controller AND MAXRelaysSnap.RegDateTime = RelaysSnaps_1.RegDateTime AND MAXRelaysSnap.Pin = RelaysSnaps_1.Pin";
 			return _DataLayer.ReadDataTable(strQry,"","");
 		}
 
@@ -231,10 +229,8 @@ namespace AutomationClassLibrary.BusinessObjects
                     DateTime dt = (DateTime) dDT;
 					strQry = "SELECT Top 1 [Value] FROM RelaysSnaps Where RegDateTime <= " + dm + 
 						dt.ToString("yyyy-MM-dd HH:mm:ss") + dm + " And Controller = '" + SqlText(Controller) + "' And Pin = '" + SqlText(Pin) + "' Order By RegDateTime Desc";
-					// Replaces every "Value" in the text, including the one inside [Value]. That
-					// turns it into [Id], but the same replacement would also hit any controller
-					// or pin text that contains "Value".
-					if (id) strQry = strQry.Replace("Value","Id");
+					// The selected [Value] column becomes [Id].
+					if (id) strQry = strQry.Replace("[Value]","[Id]");
 				}
 				catch
 				{
@@ -352,7 +348,7 @@ namespace AutomationClassLibrary.BusinessObjects
 
         /// <summary>
         /// Entry 0 is the SQL AVG over every reading, or 0 if it is null or fails. Entry 1 is the
-        /// sum of up to `periods` readings at or before dDT, divided by periods.
+        /// average of the latest `periods` readings at or before dDT, or 0 if there are none.
         /// </summary>
         public System.Collections.Generic.List<double> ReadAvr(string Controller, string Pin, DateTime dDT, int periods)
 		{
@@ -368,23 +364,21 @@ namespace AutomationClassLibrary.BusinessObjects
 				tmp.Add(0);
 			}
             string dm = new datalayer().dateMark();
-			// There is no ORDER BY, so which rows TOP picks is up to the database.
 			strQry = "SELECT Top " + periods.ToString() +
 				" [Value] FROM RelaysSnaps Where RegDateTime <= " + dm +
-				dDT.ToString("yyyy-MM-dd HH:mm:ss") + dm + " And Controller = '" + SqlText(Controller) + "' And Pin = '" + SqlText(Pin) + "'";
+				dDT.ToString("yyyy-MM-dd HH:mm:ss") + dm + " And Controller = '" + SqlText(Controller) + "' And Pin = '" + SqlText(Pin) + "' Order By RegDateTime Desc";
 			dt = _DataLayer.ReadDataTable(strQry, "", "");
 			double Avr = 0;
 			for (int Cnt = 0; Cnt < dt.Rows.Count; Cnt ++)
 				Avr = Avr + Convert.ToDouble(dt.Rows[Cnt][0]);
-			// This divides by periods, not by the number of rows found. For example, periods=10
-			// with only 4 rows of value 5 gives 2, not 5. With periods=0 the result is NaN.
-			tmp.Add(Avr/periods);
+			tmp.Add(dt.Rows.Count > 0 ? Avr/dt.Rows.Count : 0);
 			return tmp;
 		}
 
 		/// <summary>
 		/// For each pin pattern (matched with LIKE), adds five rows: median, mode, range, max and
-		/// min. Period covers readings at or before dt. Global covers readings with no time limit.
+		/// min, each over the latest `periods` readings. Period covers readings at or before dt.
+		/// Global covers readings with no time limit.
 		/// A label gets the pin as a prefix only when more than one pin is given.
 		/// </summary>
 		public System.Data.DataTable ReadSnapsAvg(DateTime dt, string Controller, System.Collections.Generic.List<string> Pin, int evrysec,int periods)
@@ -407,18 +401,17 @@ namespace AutomationClassLibrary.BusinessObjects
             string strQry = "";
             for (int Cnt = 0; Cnt < Pin.Count; Cnt++)
             {
-                strQry = "SELECT Top " + periods.ToString() +
+                strQry = "SELECT [Value] FROM (SELECT Top " + periods.ToString() +
                     " [Value] FROM RelaysSnaps Where RegDateTime <= " + dm +
-                    dt.ToString("yyyy-MM-dd HH:mm:ss") + dm + " And Controller = '" + SqlText(Controller) + "' And Pin Like '" + SqlText(Pin[Cnt]) + "' Order By Value";
+                    dt.ToString("yyyy-MM-dd HH:mm:ss") + dm + " And Controller = '" + SqlText(Controller) + "' And Pin Like '" + SqlText(Pin[Cnt]) + "' Order By RegDateTime Desc) As TableSS Order By [Value]";
                 DataTable dtmpDt = _DataLayer.ReadDataTable(strQry, "", "");
                 double Avn = 0;
                 if (dtmpDt.Rows.Count > 0)
                     Avn = Convert.ToDouble(dtmpDt.Rows[(int)Convert.ToInt16(dtmpDt.Rows.Count / 2)][0]);
 
-                // The Global query has no time bound, and TOP applies after sorting by Value, so
-                // it takes the lowest `periods` values.
-                strQry = "SELECT Top " + periods.ToString() +
-                    " [Value] FROM RelaysSnaps Where Controller = '" + SqlText(Controller) + "' And Pin Like '" + SqlText(Pin[Cnt]) + "' Order By Value";
+                // The Global query has no time bound.
+                strQry = "SELECT [Value] FROM (SELECT Top " + periods.ToString() +
+                    " [Value] FROM RelaysSnaps Where Controller = '" + SqlText(Controller) + "' And Pin Like '" + SqlText(Pin[Cnt]) + "' Order By RegDateTime Desc) As TableSS Order By [Value]";
                 DataTable dtmpDtG = _DataLayer.ReadDataTable(strQry, "", "");
                 double Avt = 0;
                 if (dtmpDtG.Rows.Count > 0)
@@ -431,17 +424,16 @@ namespace AutomationClassLibrary.BusinessObjects
                 drtmpDt["Global"] = Avt;
                 tmpDt.Rows.Add(drtmpDt);
 
-                // DISTINCT sorted descending and then row 0 gives the largest distinct value. The
-                // result does not depend on how often a value occurs.
-                strQry = "Select Distinct [Value] As DValue From (SELECT Top " + periods.ToString() +
+                // Row 0 is the most frequent value; of equally frequent ones, the largest.
+                strQry = "Select [Value] As DValue From (SELECT Top " + periods.ToString() +
                     " [Value] FROM RelaysSnaps Where RegDateTime <= " + dm +
-                    dt.ToString("yyyy-MM-dd HH:mm:ss") + dm + " And Controller = '" + SqlText(Controller) + "' And Pin Like '" + SqlText(Pin[Cnt]) + "') As TableSS Order By DValue Desc";
+                    dt.ToString("yyyy-MM-dd HH:mm:ss") + dm + " And Controller = '" + SqlText(Controller) + "' And Pin Like '" + SqlText(Pin[Cnt]) + "' Order By RegDateTime Desc) As TableSS Group By [Value] Order By Count(*) Desc, DValue Desc";
                 DataTable mdtmpDt = _DataLayer.ReadDataTable(strQry, "", "");
                 Avn = 0;
                 if (mdtmpDt.Rows.Count > 0)
                     Avn = Convert.ToDouble(mdtmpDt.Rows[0][0]);
-                strQry = "Select Distinct [Value] As DValue From (SELECT Top " + periods.ToString() +
-                    " [Value] FROM RelaysSnaps Where Controller = '" + SqlText(Controller) + "' And Pin Like '" + SqlText(Pin[Cnt]) + "') As TableSS Order By DValue Desc";
+                strQry = "Select [Value] As DValue From (SELECT Top " + periods.ToString() +
+                    " [Value] FROM RelaysSnaps Where Controller = '" + SqlText(Controller) + "' And Pin Like '" + SqlText(Pin[Cnt]) + "' Order By RegDateTime Desc) As TableSS Group By [Value] Order By Count(*) Desc, DValue Desc";
                 DataTable gdtmpDt = _DataLayer.ReadDataTable(strQry, "", "");
                 Avt = 0;
                 if (gdtmpDt.Rows.Count > 0)
@@ -456,10 +448,10 @@ namespace AutomationClassLibrary.BusinessObjects
 
                 strQry = "Select Max([Value]) As MaxValue, Min([Value]) As MinValue From (SELECT Top " + periods.ToString() +
                     " [Value] FROM RelaysSnaps Where RegDateTime <= " + dm +
-                    dt.ToString("yyyy-MM-dd HH:mm:ss") + dm + " And Controller = '" + SqlText(Controller) + "' And Pin Like '" + SqlText(Pin[Cnt]) + "') As TableSS";
+                    dt.ToString("yyyy-MM-dd HH:mm:ss") + dm + " And Controller = '" + SqlText(Controller) + "' And Pin Like '" + SqlText(Pin[Cnt]) + "' Order By RegDateTime Desc) As TableSS";
                 DataTable maDt = _DataLayer.ReadDataTable(strQry, "", "");
                 strQry = "Select Max([Value]) As MaxValue, Min([Value]) As MinValue From (SELECT Top " + periods.ToString() +
-                    " [Value] FROM RelaysSnaps Where Controller = '" + SqlText(Controller) + "' And Pin Like '" + SqlText(Pin[Cnt]) + "') As TableSS";
+                    " [Value] FROM RelaysSnaps Where Controller = '" + SqlText(Controller) + "' And Pin Like '" + SqlText(Pin[Cnt]) + "' Order By RegDateTime Desc) As TableSS";
                 DataTable gaDt = _DataLayer.ReadDataTable(strQry, "", "");
                 drtmpDt = tmpDt.NewRow();
                 drtmpDt["Description"] = "Average range (Max - Min)";

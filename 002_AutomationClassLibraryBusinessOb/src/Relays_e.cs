@@ -80,8 +80,8 @@ namespace AutomationClassLibrary.BusinessObjects
             for (int i = 0; i < dt.Rows.Count; i++)
             {
                 _Fields.Id = dt.Rows[i]["id"].ToString();
-                _Fields.Description = dt.Rows[i]["Description"].ToString();
-                _Fields.Comments = dt.Rows[i]["Comments"].ToString();
+                _Fields.Description = dt.Rows[i]["Description"].ToString().Replace("`", "'");
+                _Fields.Comments = dt.Rows[i]["Comments"].ToString().Replace("`", "'");
 				c1.Read(dt.Rows[i]["Controller"].ToString(), application); _Fields.Controller = c1.Fields;
                 _Fields.SLeft = (int)dt.Rows[i]["SLeft"];
                 _Fields.STop = (int)dt.Rows[i]["STop"];

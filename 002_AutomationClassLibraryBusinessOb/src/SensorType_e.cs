@@ -80,8 +80,8 @@ namespace AutomationClassLibrary.BusinessObjects
 
             {
                 _Fields.Id = _DataTable.Rows[i]["id"].ToString();
-                _Fields.Description = _DataTable.Rows[i]["Description"].ToString();
-                _Fields.Comments = _DataTable.Rows[i]["Comments"].ToString();
+                _Fields.Description = _DataTable.Rows[i]["Description"].ToString().Replace("`", "'");
+                _Fields.Comments = _DataTable.Rows[i]["Comments"].ToString().Replace("`", "'");
                 _Fields.Calibration = _DataTable.Rows[i]["Calibration"].ToString().Replace("`", "'");
                 _Fields.Gauge.id = _DataTable.Rows[i]["Gauge"].ToString();
                 ParPin ParPin = new ParPin();

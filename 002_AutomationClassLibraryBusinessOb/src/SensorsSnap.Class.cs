@@ -55,14 +55,14 @@ namespace AutomationClassLibrary.BusinessObjects
             }
             catch { }
 
-            // Text that is not a number becomes a calibrated value of 0 rather than an error.
+            // Text that is not a number is a calibration error, not a value.
             try
             {
                 _Fields.Value = Convert.ToDouble(ValueAfterCal);
             }
             catch
             {
-                _Fields.Value = 0;
+                return "Error Calibration";
             }
 
             //Read Filter
@@ -144,7 +144,7 @@ namespace AutomationClassLibrary.BusinessObjects
             }
             catch
             {
-                _Fields.Value = 0;
+                return "Error Calibration";
             }
 
             //Read Filter

@@ -222,13 +222,13 @@ namespace AutomationClassLibrary.BusinessObjects
                 "SensorsSnaps_1.Pin, " +
                 "SensorsSnaps_1.[Value], " +
                 "SensorsSnaps_1.Alarm " +
-                "FROM (SELECT SensorsSnaps.Pin, " +
+                "FROM (SELECT SensorsSnaps.Controller, SensorsSnaps.Pin, " +
                 "MAX(SensorsSnaps.RegDateTime) AS RegDateTime " +
                 "FROM SensorsSnaps " +
                 "LEFT OUTER JOIN Controllers ON SensorsSnaps.Controller = Controllers.Id " +
                 "WHERE (Controllers.Block = '" + Literal(block) + "' And SensorsSnaps.RegDateTime <= " + dm + dt.ToString("yyyy-MM-dd HH:mm:ss")  + dm + ") " +
                 "GROUP BY SensorsSnaps.Controller, SensorsSnaps.Pin) AS MAXSensorSnap " +
-                "LEFT OUTER JOIN SensorsSnaps AS SensorsSnaps_1 ON MAXSensorSnap.RegDateTime = SensorsSnaps_1.RegDateTime AND MAXSensorSnap.Pin = SensorsSnaps_1.Pin";
+                "LEFT OUTER JOIN SensorsSnaps AS SensorsSnaps_1 ON MAXSensorSnap.Controller = SensorsSnaps_1.Controller AND MAXSensorSnap.RegDateTime = SensorsSnaps_1.RegDateTime AND MAXSensorSnap.Pin = SensorsSnaps_1.Pin";
 
                 TalvinoSqlServer l = new TalvinoSqlServer();
                 return _DataLayer.ReadDataTable(_sqlcommand, l.GetConnectionString(application), l.GetDatabaseEngine(application));
@@ -450,12 +450,12 @@ namespace AutomationClassLibrary.BusinessObjects
             }
 
             string dm = new alphaFrameWork.datalayer().dateMark();
-            _sqlcommand = "SELECT Top " + periods.ToString() + " [Value] FROM SensorsSnaps Where RegDateTime <= " + dm + dDT.ToString("yyyy-MM-dd HH:mm:ss") + dm + " And Controller = '" + Literal(Controller) + "' And Pin = '" + Literal(Pin) + "'";
+            _sqlcommand = "SELECT Top " + periods.ToString() + " [Value] FROM SensorsSnaps Where RegDateTime <= " + dm + dDT.ToString("yyyy-MM-dd HH:mm:ss") + dm + " And Controller = '" + Literal(Controller) + "' And Pin = '" + Literal(Pin) + "' Order By RegDateTime Desc";
             dt = _DataLayer.ReadDataTable(_sqlcommand);
             double r = 0;
             for (int i = 0; i < dt.Rows.Count; i++)
                 r = r + Convert.ToDouble(dt.Rows[i][0]);
-            rl.Add(r / periods);
+            rl.Add(dt.Rows.Count > 0 ? r / dt.Rows.Count : 0);
             return rl;
         }
 
@@ -478,13 +478,13 @@ namespace AutomationClassLibrary.BusinessObjects
             string _sqlcommand = "";
             for (int ii = 0; ii<Pin.Count; ii++)
             {
-                _sqlcommand = "SELECT Top " + periods.ToString() + " [Value] FROM SensorsSnaps Where RegDateTime <= " + dm + dt.ToString("yyyy-MM-dd HH:mm:ss") + dm + " And Controller = '" + Literal(Controller) + "' And Pin Like '" + Literal(Pin[ii]) + "' Order By Value";
+                _sqlcommand = "SELECT [Value] FROM (SELECT Top " + periods.ToString() + " [Value] FROM SensorsSnaps Where RegDateTime <= " + dm + dt.ToString("yyyy-MM-dd HH:mm:ss") + dm + " And Controller = '" + Literal(Controller) + "' And Pin Like '" + Literal(Pin[ii]) + "' Order By RegDateTime Desc) As TableSS Order By [Value]";
                 DataTable dd = _DataLayer.ReadDataTable(_sqlcommand);
                 double d = 0;
                 if (dd.Rows.Count > 0)
                     d = Convert.ToDouble(dd.Rows[(int)Convert.ToInt16(dd.Rows.Count / 2)][0]);
 
-                _sqlcommand = "SELECT Top " + periods.ToString() + " [Value] FROM SensorsSnaps Where Controller = '" + Literal(Controller) + "' And Pin Like '" + Literal(Pin[ii]) + "' Order By Value";
+                _sqlcommand = "SELECT [Value] FROM (SELECT Top " + periods.ToString() + " [Value] FROM SensorsSnaps Where Controller = '" + Literal(Controller) + "' And Pin Like '" + Literal(Pin[ii]) + "' Order By RegDateTime Desc) As TableSS Order By [Value]";
                 DataTable dd0 = _DataLayer.ReadDataTable(_sqlcommand);
                 double d0 = 0;
                 if (dd0.Rows.Count > 0)
@@ -501,18 +501,18 @@ namespace AutomationClassLibrary.BusinessObjects
                 workRow["Global"] = d0;
                 dttable.Rows.Add(workRow);
 
-                _sqlcommand = "Select Distinct [Value] As DValue From " +
-                    "(SELECT Top " + periods.ToString() + " [Value] FROM SensorsSnaps Where RegDateTime <= " + dm + dt.ToString("yyyy-MM-dd HH:mm:ss") + dm + " And Controller = '" + Literal(Controller) + "' And Pin Like '" + Literal(Pin[ii]) + "') As TableSS " +
-                    "Order By DValue Desc";
+                _sqlcommand = "Select [Value] As DValue From " +
+                    "(SELECT Top " + periods.ToString() + " [Value] FROM SensorsSnaps Where RegDateTime <= " + dm + dt.ToString("yyyy-MM-dd HH:mm:ss") + dm + " And Controller = '" + Literal(Controller) + "' And Pin Like '" + Literal(Pin[ii]) + "' Order By RegDateTime Desc) As TableSS " +
+                    "Group By [Value] Order By Count(*) Desc, DValue Desc";
                 DataTable d2 = _DataLayer.ReadDataTable(_sqlcommand);
                d = 0;
                 if (d2.Rows.Count > 0)
                     d = Convert.ToDouble(d2.Rows[0][0]);
 
 
-                _sqlcommand = "Select Distinct [Value] As DValue From " +
-                    "(SELECT Top " + periods.ToString() + " [Value] FROM SensorsSnaps Where Controller = '" + Literal(Controller) + "' And Pin Like '" + Literal(Pin[ii]) + "') As TableSS " +
-                    "Order By DValue Desc";
+                _sqlcommand = "Select [Value] As DValue From " +
+                    "(SELECT Top " + periods.ToString() + " [Value] FROM SensorsSnaps Where Controller = '" + Literal(Controller) + "' And Pin Like '" + Literal(Pin[ii]) + "' Order By RegDateTime Desc) As TableSS " +
+                    "Group By [Value] Order By Count(*) Desc, DValue Desc";
                 DataTable d20 = _DataLayer.ReadDataTable(_sqlcommand);
                 d0 = 0;
                 if (d20.Rows.Count > 0) d0 = Convert.ToDouble(d20.Rows[0][0]);
@@ -528,11 +528,11 @@ namespace AutomationClassLibrary.BusinessObjects
                 dttable.Rows.Add(workRow);
 
                 _sqlcommand = "Select Max([Value]) As MaxValue, Min([Value]) As MinValue From " +
-                    "(SELECT Top " + periods.ToString() + " [Value] FROM SensorsSnaps Where RegDateTime <= " + dm + dt.ToString("yyyy-MM-dd HH:mm:ss") + dm + " And Controller = '" + Literal(Controller) + "' And Pin Like '" + Literal(Pin[ii]) + "') As TableSS";
+                    "(SELECT Top " + periods.ToString() + " [Value] FROM SensorsSnaps Where RegDateTime <= " + dm + dt.ToString("yyyy-MM-dd HH:mm:ss") + dm + " And Controller = '" + Literal(Controller) + "' And Pin Like '" + Literal(Pin[ii]) + "' Order By RegDateTime Desc) As TableSS";
                 DataTable dd3 = _DataLayer.ReadDataTable(_sqlcommand);
 
                 _sqlcommand = "Select Max([Value]) As MaxValue, Min([Value]) As MinValue From " +
-                              "(SELECT Top " + periods.ToString() + " [Value] FROM SensorsSnaps Where Controller = '" + Literal(Controller) + "' And Pin Like '" + Literal(Pin[ii]) + "') As TableSS";
+                              "(SELECT Top " + periods.ToString() + " [Value] FROM SensorsSnaps Where Controller = '" + Literal(Controller) + "' And Pin Like '" + Literal(Pin[ii]) + "' Order By RegDateTime Desc) As TableSS";
                 DataTable dd30 = _DataLayer.ReadDataTable(_sqlcommand);
 
                 workRow = dttable.NewRow();

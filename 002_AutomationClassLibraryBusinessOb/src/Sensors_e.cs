@@ -97,8 +97,8 @@ namespace AutomationClassLibrary.BusinessObjects
             for (int i = 0; i < dt.Rows.Count; i++)
             {
                 _Fields.Id = dt.Rows[i]["id"].ToString();
-                _Fields.Description = dt.Rows[i]["Description"].ToString();
-                _Fields.Comments = dt.Rows[i]["Comments"].ToString();
+                _Fields.Description = dt.Rows[i]["Description"].ToString().Replace("`", "'");
+                _Fields.Comments = dt.Rows[i]["Comments"].ToString().Replace("`", "'");
                 id.Read(dt.Rows[i]["Controller"].ToString(), application);
                 _Fields.Controller = id.Fields;
                 sid.Read(dt.Rows[i]["SensorType"].ToString(), application);
@@ -227,12 +227,12 @@ namespace AutomationClassLibrary.BusinessObjects
             sql = sql.Replace("@erroroff", sn.geterroroff(erroroff, application));
             DataTable dt1 = _DataLayer.ReadDataTable(sql, talvinoSqlServer.GetConnectionString(application), talvinoSqlServer.GetDatabaseEngine(application));
             if (dt1.Rows.Count > 0)
-                dt.Rows[0]["MinDateTime"] = Convert.ToDateTime(dt1.Rows[0]["RegDateTime"]).ToString("dd/MM/yy") + "</br>" + Convert.ToDateTime(dt1.Rows[0]["RegDateTime"]).ToString("hh:mm.ss");
+                dt.Rows[0]["MinDateTime"] = Convert.ToDateTime(dt1.Rows[0]["RegDateTime"]).ToString("dd/MM/yy") + "</br>" + Convert.ToDateTime(dt1.Rows[0]["RegDateTime"]).ToString("HH:mm.ss");
             sql = "Select Top(1) RegDateTime FROM SensorsSnaps Where  @erroroff Controller = " + "'" + SqlText(controller) + "' And Pin = " + "'" + SqlText(pin) + "' And Value = " + Convert.ToDouble(dt.Rows[0]["MaxValue"]).ToString().Replace(",", ".") + " Order By RegDateTime";
             sql = sql.Replace("@erroroff", sn.geterroroff(erroroff, application));
             DataTable dt2 = _DataLayer.ReadDataTable(sql, talvinoSqlServer.GetConnectionString(application), talvinoSqlServer.GetDatabaseEngine(application));
             if (dt2.Rows.Count > 0)
-                dt.Rows[0]["MaxDateTime"] = Convert.ToDateTime(dt2.Rows[0]["RegDateTime"]).ToString("dd/MM/yy") + "</br>" + Convert.ToDateTime(dt2.Rows[0]["RegDateTime"]).ToString("hh:mm.ss");
+                dt.Rows[0]["MaxDateTime"] = Convert.ToDateTime(dt2.Rows[0]["RegDateTime"]).ToString("dd/MM/yy") + "</br>" + Convert.ToDateTime(dt2.Rows[0]["RegDateTime"]).ToString("HH:mm.ss");
             return dt;
         }
     }

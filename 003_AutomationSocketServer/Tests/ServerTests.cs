@@ -1,6 +1,7 @@
 using System;
 using System.Diagnostics;
 using System.IO;
+using System.Net.Sockets;
 using System.Threading;
 using AutomationClassLibrary.BusinessObjects;
 using AutomationClassLibrary.Tests;
@@ -50,6 +51,8 @@ namespace AutomationSocketServer.Tests
                 Assert.Equal(21.55, new Sensors().GetSensorStats(plant.Id, plant.Pin).Rows[0]["MinValue"]);
                 Assert.Equal(1, new SensorsSnap().ReadMax(plant.Id, plant.Pin, Alarm: true));
                 Plant.Ok(new Auxiliary().ReadFromRelation(relation));
+                using (var server = new Server())
+                    Assert.Equal("", server.Send(Document(Server.Row("SensorsSnaps", "none", plant.Pin, "1"))));
             }
             finally
             {
@@ -86,7 +89,16 @@ namespace AutomationSocketServer.Tests
                     server.Send("GetParams:" + controller.Fields.Id + Eof));
                 Assert.Equal("<Record><InterValP>0</InterValP><InterValA>0</InterValA><InterValD>0</InterValD><InterValR>0</InterValR><Command></Command></Record>" + Eof,
                     server.Send("GetParams:none" + Eof));
-                Assert.Equal("", server.Send("not xml" + Eof, 3000));
+                var watch = Stopwatch.StartNew();
+                Assert.Equal("", server.Send("not xml" + Eof, 10000));
+                Assert.Equal("", server.Send("Hi" + Eof, 10000));
+                using (var client = new TcpClient("127.0.0.1", server.Port))
+                {
+                    client.Client.Shutdown(SocketShutdown.Send);
+                    client.ReceiveTimeout = 10000;
+                    Assert.Equal(0, client.GetStream().Read(new byte[1], 0, 1));
+                }
+                Assert.InRange(watch.ElapsedMilliseconds, 0, 5000);
             }
         }
 
@@ -97,6 +109,9 @@ namespace AutomationSocketServer.Tests
             using (var server = new Server())
             {
                 string input = Path.Combine(server.Folder, "SocketServer", "SensorsSnaps");
+                Directory.Delete(input, true);
+                Thread.Sleep(5000);
+                Directory.CreateDirectory(Path.Combine(input, "backup"));
                 File.WriteAllText(Path.Combine(input, "readings"), Server.Row("SensorsSnaps", plant.Id, plant.Pin, "150"));
                 for (int i = 0; i < 100 && File.Exists(Path.Combine(input, "readings")); i++) Thread.Sleep(200);
                 Assert.Single(Directory.GetFiles(Path.Combine(input, "backup")));

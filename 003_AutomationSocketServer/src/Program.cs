@@ -55,7 +55,7 @@ namespace AutomationSocketServer
                 Console.WriteLine("ΜέγαSoft Automation Server !!");
                 Console.WriteLine("");
                 Console.WriteLine("IP:" + ip + " Port:" + Port);
-                string ReloadMins = "Reload min: " + Startdt.Subtract(System.DateTime.Now).Minutes.ToString() + "(" + (Startdt.Subtract(System.DateTime.Now).Seconds % 60) + "/" + reloadmin + ")";
+                string ReloadMins = "Reload min: " + ((int)Startdt.Subtract(System.DateTime.Now).TotalMinutes).ToString() + "(" + (Startdt.Subtract(System.DateTime.Now).Seconds % 60) + "/" + reloadmin + ")";
                 Console.WriteLine(ReloadMins);
                 Console.WriteLine("Command: " + Command);
                 Console.WriteLine("Application from node: " + ApplicationFrom);
@@ -75,40 +75,48 @@ namespace AutomationSocketServer
             private static void ManualSensorsSnapsTimer_Elapsed(object sender, System.Timers.ElapsedEventArgs e)
             {
                 ManualSensorsSnapsTimer.Stop();
-                string[] allfiles = Directory.GetFiles(LocalPath(ManualSensorsSnapsPath));
-                int i = 0;
-                foreach (string file in allfiles)
+                try
                 {
-                    i++;
-                    if (i == 1)
-                        Console.Write("\nManual Input Sensors Snaps.\nPlease Wiat....\ndo not Stop the program !!!!\n");
-
-
-                    if (System.IO.File.Exists(LocalPath(Application.StartupPath + "\\" + file)))
+                    string[] allfiles = Directory.GetFiles(LocalPath(ManualSensorsSnapsPath));
+                    int i = 0;
+                    foreach (string file in allfiles)
                     {
-                        Console.Write(i + " - " + file);
-                        string FileName = LocalPath(Application.StartupPath + "\\" + file);
-                        string m_Contents = File.ReadAllText(FileName, Encoding.Default);
-                        m_Contents = "<DocumentElement>" + m_Contents + "</DocumentElement>";
-                        bool retdata = WriteData(m_Contents);
-                        if (retdata)
+                        i++;
+                        if (i == 1)
+                            Console.Write("\nManual Input Sensors Snaps.\nPlease Wiat....\ndo not Stop the program !!!!\n");
+
+
+                        if (System.IO.File.Exists(LocalPath(Application.StartupPath + "\\" + file)))
                         {
-                            try
+                            Console.Write(i + " - " + file);
+                            string FileName = LocalPath(Application.StartupPath + "\\" + file);
+                            string m_Contents = File.ReadAllText(FileName, Encoding.Default);
+                            m_Contents = "<DocumentElement>" + m_Contents + "</DocumentElement>";
+                            bool retdata = WriteData(m_Contents);
+                            if (retdata)
                             {
-                                File.Move(file, LocalPath(ManualSensorsSnapsPath + "\\backup\\" + Guid.NewGuid().ToString()));
-                                Console.Write(" ok..\n");
+                                try
+                                {
+                                    File.Move(file, LocalPath(ManualSensorsSnapsPath + "\\backup\\" + Guid.NewGuid().ToString()));
+                                    Console.Write(" ok..\n");
+                                }
+                                catch
+                                {
+                                    Console.Write(" Error Moving File ****\n");
+                                    EndProgram();
+                                }
                             }
-                            catch
-                            {
-                                Console.Write(" Error Moving File ****\n");
-                                EndProgram();
-                            }
+                            else
+                                Console.Write(" Error Input *****\n");
                         }
-                        else
-                            Console.Write(" Error Input *****\n");
+                        if (i == allfiles.Length)
+                            Console.Write("end of manual process !\n\n");
                     }
-                    if (i == 1)
-                        Console.Write("end of manual process !\n\n");
+                }
+                catch (System.Exception ex)
+                {
+                    Console.WriteLine("\n");
+                    Console.WriteLine(ex.Message);
                 }
                 ManualSensorsSnapsTimer.Start();
             }
@@ -157,7 +165,7 @@ namespace AutomationSocketServer
                 {
                     string[] allLines = File.ReadAllLines(Path);
                     ip = allLines[0];
-                    Port = Convert.ToInt16(allLines[1]);
+                    Port = Convert.ToInt32(allLines[1]);
                     reloadmin = Convert.ToInt16(allLines[2]);
                     Startdt = Startdt.AddMinutes(reloadmin);
                     Command = allLines[3];
@@ -295,6 +303,8 @@ namespace AutomationSocketServer
                             else
                                      if (WriteData(content))
                             { Send(handler, "True<EOF>"); }
+                            else
+                            { handler.Shutdown(SocketShutdown.Both); handler.Close(); }
 
 
                         }
@@ -305,11 +315,15 @@ namespace AutomationSocketServer
                             new AsyncCallback(ReadCallback), state);
                         }
                     }
+                    else
+                    { handler.Shutdown(SocketShutdown.Both); handler.Close(); }
                 }
                 catch (System.Exception ex)
                 {
                     Console.WriteLine("\n");
                     Console.WriteLine(ex.Message);
+                    // Nothing was sent: the connection is closed.
+                    ((StateObject)ar.AsyncState).workSocket.Close();
                 }
             }
 
@@ -372,11 +386,9 @@ namespace AutomationSocketServer
                     //ADD RELAYS SNAPS
                     try
                     {
-                        RelaysSnaps rSnaps = new RelaysSnaps();
-
                         for (int i = 0; i < dt.Rows.Count; i++)
                         {
-                           
+                            RelaysSnaps rSnaps = new RelaysSnaps();
                             rSnaps.Fields.Id = "";
                             try { rSnaps.Fields.Controller.Id = dt.Rows[i]["Controller"].ToString(); }
                             catch { }
@@ -409,6 +421,7 @@ namespace AutomationSocketServer
                                 {
                                     EndDescription = "Error_insert_data_controller/pin/ms/value:" + rSnaps.Fields.Controller.Id + "/" + rSnaps.Fields.Pin + "/" + rSnaps.Fields.ms + "/" + rSnaps.Fields.Value;
                                     EndProgram();
+                                    return false;
                                 }
                                 new AutomationClassLibrary.BusinessObjects.ProData().ExecDesition(ApplicationFromId, "AutomationClassLibrary.dll", "");
                             }
@@ -419,6 +432,7 @@ namespace AutomationSocketServer
                                 {
                                     EndDescription = "Error_Update_data_controller/pin/ms/value:" + rSnaps.Fields.Controller.Id + "/" + rSnaps.Fields.Pin + "/" + rSnaps.Fields.ms + "/" + rSnaps.Fields.Value;
                                     EndProgram();
+                                    return false;
                                 }
                                 new AutomationClassLibrary.BusinessObjects.ProData().ExecDesition(ApplicationFromId, "AutomationClassLibrary.dll", "");
 
@@ -437,11 +451,9 @@ namespace AutomationSocketServer
                     //ADD SENSORS SNAPS
                     try
                     {
-                        SensorsSnap sSnaps = new SensorsSnap();
-
                         for (int i = 0; i < dt.Rows.Count; i++)
                         {
-                         
+                            SensorsSnap sSnaps = new SensorsSnap();
                             sSnaps.Fields.Id = "";
                             try { sSnaps.Fields.Controller.Id = dt.Rows[i]["Controller"].ToString(); }
                             catch { }
@@ -471,6 +483,7 @@ namespace AutomationSocketServer
                                 {
                                     EndDescription = "Error_insert_data_controller/pin/ms/value:" + sSnaps.Fields.Controller.Id + "/" + sSnaps.Fields.Pin + "/" + sSnaps.Fields.IOTms + "/" + sSnaps.Fields.IOTValue;
                                     EndProgram();
+                                    return false;
                                 }
                                 new AutomationClassLibrary.BusinessObjects.ProData().ExecDesition(ApplicationFromId, "AutomationClassLibrary.dll", "");
                             }
@@ -481,6 +494,7 @@ namespace AutomationSocketServer
                                 {
                                     EndDescription = "Error_Update_data_controller/pin/ms/value:" + sSnaps.Fields.Controller.Id + "/" + sSnaps.Fields.Pin + "/" + sSnaps.Fields.IOTms + "/" + sSnaps.Fields.IOTValue;
                                     EndProgram();
+                                    return false;
                                 }
                                 new AutomationClassLibrary.BusinessObjects.ProData().ExecDesition(ApplicationFromId, "AutomationClassLibrary.dll", "");
                             }

@@ -122,8 +122,8 @@ namespace CustomClassLibrary
 
 
                     // Controller ids 001 to 016 are built as three digits by zero padding; for
-                    // example, 7 gives "007" and 12 gives "012". The given controller is written
-                    // again if it falls in this range.
+                    // example, 7 gives "007" and 12 gives "012". The given controller, already
+                    // written above, is skipped if it falls in this range.
                     for (int i = 1; i <= 16; i++)
                     {
                         AutomationClassLibrary.BusinessObjects.RelaysSnaps Item1 = new AutomationClassLibrary.BusinessObjects.RelaysSnaps();
@@ -133,6 +133,7 @@ namespace CustomClassLibrary
                             Item1.Fields.Controller.Id = "00" + Convert.ToString(i);
                         else
                             Item1.Fields.Controller.Id = "0" + Convert.ToString(i);
+                        if (Item1.Fields.Controller.Id == Controller) continue;
                         Item1.Fields.RegDateTime = DateTime.Now;
                         Item1.Fields.Value = V_s;
                         Item1.Fields.ms = 3000;

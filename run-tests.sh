@@ -4,13 +4,13 @@
 set -o pipefail
 cd "$(dirname "$0")"
 dotnet build Automation.slnx || exit 1
-rm -rf 00*/Tests/bin/Debug/Data 00*/Tests/bin/Debug/server
+rm -rf */Tests/bin/Debug/Data */Tests/bin/Debug/server
 packages=$(dotnet nuget locals global-packages --list | sed 's/^global-packages: //')
 xvfb-run -a env MONO_IOMAP=all mono "$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe" \
-    001_alphaFrameWork/Tests/bin/Debug/alphaFrameWork.Tests.dll \
-    002_AutomationClassLibraryBusinessOb/Tests/bin/Debug/AutomationClassLibrary.Tests.dll \
-    003_AutomationSocketServer/Tests/bin/Debug/AutomationSocketServer.Tests.dll \
-    004_CustomClassLibrary/Tests/bin/Debug/CustomClassLibrary.Tests.dll \
+    alphaFrameWork/Tests/bin/Debug/alphaFrameWork.Tests.dll \
+    AutomationClassLibrary/Tests/bin/Debug/AutomationClassLibrary.Tests.dll \
+    AutomationSocketServer/Tests/bin/Debug/AutomationSocketServer.Tests.dll \
+    CustomClassLibrary/Tests/bin/Debug/CustomClassLibrary.Tests.dll \
     -parallel none | tee /tmp/xunit-output.txt
 status=$?
 awk '/Total: /{gsub(",",""); for(i=1;i<=NF;i++){if($i=="Total:")t+=$(i+1); if($i=="Failed:"||$i=="Errors:")f+=$(i+1)}} END{print "tests: " t-f " passed, " f+0 " failed"}' /tmp/xunit-output.txt

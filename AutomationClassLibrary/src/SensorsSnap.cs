@@ -34,18 +34,18 @@ namespace AutomationClassLibrary.BusinessObjects
 
             // The sensor is found by controller Id and pin joined with an apostrophe; its filter,
             // alarm rule and sensor type drive all later steps.
-            AutomationClassLibrary.BusinessObjects.Sensors S = new AutomationClassLibrary.BusinessObjects.Sensors();
-            string str = S.Read(S.getIdFromPin(_Fields.Controller.Id + "'" + _Fields.Pin, application), application);
+            Sensors sensor = new Sensors();
+            string str = sensor.Read(sensor.getIdFromPin(_Fields.Controller.Id + "'" + _Fields.Pin, application), application);
             if (str.Length > 0) return str;
 
-            AutomationClassLibrary.BusinessObjects.SensorType T = new SensorType();
-            str = T.Read(S.Fields.SensorType.Id, application);
+            SensorType sensorType = new SensorType();
+            str = sensorType.Read(sensor.Fields.SensorType.Id, application);
             if (str.Length > 0) return str;
 
             alphaFrameWork.Code cd = new alphaFrameWork.Code();
             // Calibration runs the sensor type's formula on the raw value and its ms timing; the
             // result comes back as text.
-            string ValueAfterCal = cd.RunFunction(T.Fields.Calibration.ToString(), _Fields.IOTValue, _Fields.IOTms);
+            string ValueAfterCal = cd.RunFunction(sensorType.Fields.Calibration.ToString(), _Fields.IOTValue, _Fields.IOTms);
             // Substring throws when the result is shorter than 10 characters, and the empty catch
             // lets such short results go on to parsing.
             try
@@ -66,7 +66,7 @@ namespace AutomationClassLibrary.BusinessObjects
             }
 
             //Read Filter
-            double Filter = S.Fields.Filter;
+            double Filter = sensor.Fields.Filter;
             // A filter of 0 turns filtering off. Otherwise a value within Filter of the stored max
             // is skipped: with max 20 and filter 0.5, any value from 19.5 to 20.5 returns "" and
             // is never saved.
@@ -84,7 +84,7 @@ namespace AutomationClassLibrary.BusinessObjects
             //Read Alarm
             try
             {
-                if (cd.RunFunction(S.Fields.Alarm.ToString(), _Fields.Value, -1).Equals("true"))
+                if (cd.RunFunction(sensor.Fields.Alarm.ToString(), _Fields.Value, -1).Equals("true"))
                     _Fields.Alarm = 1;
                 else
                     _Fields.Alarm = 0;
@@ -121,16 +121,16 @@ namespace AutomationClassLibrary.BusinessObjects
             if (!new alphaFrameWork.AlphaFramework().customizationControl(customizeErrorText))
                 return _s.G(3) + customizeErrorText + " !!";
 
-            AutomationClassLibrary.BusinessObjects.Sensors S = new AutomationClassLibrary.BusinessObjects.Sensors();
-            string str = S.Read(S.getIdFromPin(_Fields.Controller.Id + "'" + _Fields.Pin, application), application);
+            Sensors sensor = new Sensors();
+            string str = sensor.Read(sensor.getIdFromPin(_Fields.Controller.Id + "'" + _Fields.Pin, application), application);
             if (str.Length > 0) return str;
 
-            AutomationClassLibrary.BusinessObjects.SensorType T = new SensorType();
-            str = T.Read(S.Fields.SensorType.Id, application);
+            SensorType sensorType = new SensorType();
+            str = sensorType.Read(sensor.Fields.SensorType.Id, application);
             if (str.Length > 0) return str;
 
             alphaFrameWork.Code cd = new alphaFrameWork.Code();
-            string ValueAfterCal = cd.RunFunction(T.Fields.Calibration.ToString(), _Fields.IOTValue, _Fields.IOTms);
+            string ValueAfterCal = cd.RunFunction(sensorType.Fields.Calibration.ToString(), _Fields.IOTValue, _Fields.IOTms);
             try
             {
                 if (ValueAfterCal.Substring(0, 10).Equals("Error Line") || ValueAfterCal.Substring(0, 10).Equals("Can't load"))
@@ -148,7 +148,7 @@ namespace AutomationClassLibrary.BusinessObjects
             }
 
             //Read Filter
-            double Filter = S.Fields.Filter;
+            double Filter = sensor.Fields.Filter;
             if (Filter != 0)
             {
                 double sMax = ReadMax(_Fields.Controller.Id, _Fields.Pin, "", "", application);
@@ -163,7 +163,7 @@ namespace AutomationClassLibrary.BusinessObjects
             //Read Alarm
             try
             {
-                if (cd.RunFunction(S.Fields.Alarm.ToString(), _Fields.Value, -1).Equals("true"))
+                if (cd.RunFunction(sensor.Fields.Alarm.ToString(), _Fields.Value, -1).Equals("true"))
                     _Fields.Alarm = 1;
                 else
                     _Fields.Alarm = 0;

@@ -390,7 +390,7 @@ namespace AutomationClassLibrary.BusinessObjects
             return new DataTable();
         }
 
-        int RCS (DateTime fdt, DateTime ldt, string Block = "%", string Controller = "%", string Pin = "%")
+        int CountSnaps(DateTime fdt, DateTime ldt, string Block = "%", string Controller = "%", string Pin = "%")
         {
             string dm = new alphaFrameWork.datalayer().dateMark();
             String _sqlcommand = "SELECT Count(id) as v, '' as d FROM SensorsSnaps LEFT OUTER JOIN Controllers ON SensorsSnaps.Controller = dbo.Controllers.Id WHERE Controllers.Block Like '" + Literal(Block) + "' And " +

@@ -75,14 +75,14 @@ namespace AutomationClassLibrary.BusinessObjects
         }
         public string getIdFromPin(string pin, string application)
         {
-            TalvinoSqlServer dsdafa = new TalvinoSqlServer();
+            TalvinoSqlServer talvinoSqlServer = new TalvinoSqlServer();
             string controller = pin.Substring(0, pin.IndexOf("'"));
             pin = pin.Replace(controller + "'", "");
             string sql = "SELECT Sensors.id FROM Sensors" +
                             " Left Outer Join FilPin On Sensors.Pin = FilPin.Id" +
                             " Where FilPin.Name = " + "'" + SqlText(pin) + "'" +
                             " And Sensors.Controller = " + "'" + SqlText(controller) + "'";
-            return _DataLayer.ReadDataCol(sql, dsdafa.GetConnectionString(application), dsdafa.GetDatabaseEngine(application));
+            return _DataLayer.ReadDataCol(sql, talvinoSqlServer.GetConnectionString(application), talvinoSqlServer.GetDatabaseEngine(application));
         }
         public int Read(string idToFind, string application)
         {
@@ -91,31 +91,31 @@ namespace AutomationClassLibrary.BusinessObjects
             TalvinoSqlServer talvinoSqlServer = new TalvinoSqlServer();
             DataTable dt = _DataLayer.ReadDataTable(sql, talvinoSqlServer.GetConnectionString(application), talvinoSqlServer.GetDatabaseEngine(application));
 
-            Controllers id = new Controllers("%");
-            SensorType sid = new SensorType("%");
+            Controllers controller = new Controllers("%");
+            SensorType sensorType = new SensorType("%");
 
             for (int i = 0; i < dt.Rows.Count; i++)
             {
                 _Fields.Id = dt.Rows[i]["id"].ToString();
                 _Fields.Description = dt.Rows[i]["Description"].ToString().Replace("`", "'");
                 _Fields.Comments = dt.Rows[i]["Comments"].ToString().Replace("`", "'");
-                id.Read(dt.Rows[i]["Controller"].ToString(), application);
-                _Fields.Controller = id.Fields;
-                sid.Read(dt.Rows[i]["SensorType"].ToString(), application);
-                _Fields.SensorType = sid.Fields;
+                controller.Read(dt.Rows[i]["Controller"].ToString(), application);
+                _Fields.Controller = controller.Fields;
+                sensorType.Read(dt.Rows[i]["SensorType"].ToString(), application);
+                _Fields.SensorType = sensorType.Fields;
                 _Fields.SLeft = (int)dt.Rows[i]["SLeft"];
                 _Fields.STop = (int)dt.Rows[i]["STop"];
                 _Fields.SWidth = (int)dt.Rows[i]["SWidth"];
                 _Fields.SHeight = (int)dt.Rows[i]["SHeight"];
                 _Fields.Alarm = (dt.Rows[i]["Alarm"].ToString()).Replace("`", "'");
-                FilPin Pid = new FilPin("%");
-                Pid.Read(dt.Rows[i]["Pin"].ToString(), application);
-                _Fields.Pin.id = Pid.Fields.id;
-                _Fields.Pin.name = Pid.Fields.name;
-                ParPin pid = new ParPin("%");
-                pid.Read(ParPin.TypeOfPar.ThemeStyle, System.Convert.ToInt16(dt.Rows[i]["Theme"].ToString()));
-                _Fields.Theme.id = pid.Fields.id;
-                _Fields.Theme.name = pid.Fields.name;
+                FilPin pin = new FilPin("%");
+                pin.Read(dt.Rows[i]["Pin"].ToString(), application);
+                _Fields.Pin.id = pin.Fields.id;
+                _Fields.Pin.name = pin.Fields.name;
+                ParPin theme = new ParPin("%");
+                theme.Read(ParPin.TypeOfPar.ThemeStyle, System.Convert.ToInt16(dt.Rows[i]["Theme"].ToString()));
+                _Fields.Theme.id = theme.Fields.id;
+                _Fields.Theme.name = theme.Fields.name;
                 _Fields.Filter = (double)dt.Rows[i]["Filter"];
 
             }

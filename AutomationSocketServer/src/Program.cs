@@ -548,20 +548,20 @@ namespace AutomationSocketServer
                 if (ApplicationFrom != "True")
                     strAppl = "";
                 schema schema = new schema();
-                DataTable dr = schema.GetShemaParams();
+                DataTable paramsTable = schema.GetShemaParams();
                 DataRow exrow;
 
                 RelaysSnaps expl = new RelaysSnaps();
                 DataTable dt = expl.ReadZoomMaxFromController(id, strAppl);
                 for (int i = 0; i < dt.Rows.Count; i++)
                 {
-                    exrow = dr.NewRow();
+                    exrow = paramsTable.NewRow();
                     exrow["Command"] = dt.Rows[i]["Pin"].ToString();
                     exrow["Value"] = Convert.ToInt16(dt.Rows[i]["Value"]);
-                    dr.Rows.Add(exrow);
+                    paramsTable.Rows.Add(exrow);
                 }
                 StringWriter sw = new StringWriter();
-                dr.WriteXml(sw);
+                paramsTable.WriteXml(sw);
                 string ss = sw.ToString().Replace(Environment.NewLine, "") + "<EOF>";
                 return ss;
             }

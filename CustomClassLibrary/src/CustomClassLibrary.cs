@@ -43,14 +43,14 @@ namespace CustomClassLibrary
                 // The command is expected in the form <CustomClassLibrary().Name(a,b,c,d)/>; the
                 // prefix is stripped so the function name starts at index 0.
                 args = args.Replace("<CustomClassLibrary().", ""); 
-                string funamename = "";
+                string functionName = "";
                 // With no "(" IndexOf returns -1, Substring throws, and the exception message is
                 // returned as the result.
-                try { funamename = args.Substring(0, args.IndexOf("(")); }
+                try { functionName = args.Substring(0, args.IndexOf("(")); }
                 catch (Exception e) { return e.Message; }
                 // Every occurrence of the name is removed, so an argument containing the function
                 // name text is altered too.
-                args = args.Replace(funamename, "").Replace("(", "").Replace(")/>", "");
+                args = args.Replace(functionName, "").Replace("(", "").Replace(")/>", "");
 
                 List<string> pars = new List<string>();
                 string str = "";
@@ -76,7 +76,7 @@ namespace CustomClassLibrary
                 Functions_e func = new Functions_e();
                 try
                 {
-                    switch (funamename)
+                    switch (functionName)
                     {
                         // Fewer than four arguments throw out of range, and non-numeric or
                         // non-boolean text throws a format error; both are returned as the message

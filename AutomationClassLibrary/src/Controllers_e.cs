@@ -67,8 +67,8 @@ namespace AutomationClassLibrary.BusinessObjects
             // as 2.5 and not 2,5 under a Greek locale.
             string SQLString = "Update Controllers Set "
                             + "Comments = '" + _Fields.Comments.Replace("'", "`") + "', "
-                            + "Description = '" + _Fields.Description.ToString().Replace("'", "`") + "', "
-                            + "Block = '" + SqlText(_Fields.Block.id.ToString()) + "', "
+                            + "Description = '" + _Fields.Description.Replace("'", "`") + "', "
+                            + "Block = '" + SqlText(_Fields.Block.id) + "', "
                             + "InterValA = " + _Fields.InterValA.ToString(CultureInfo.InvariantCulture) + ", "
                             + "InterValD = " + _Fields.InterValD.ToString(CultureInfo.InvariantCulture) + ", "
                             + "InterValP = " + _Fields.InterValP.ToString(CultureInfo.InvariantCulture) + ", "

@@ -253,7 +253,7 @@ namespace AutomationClassLibrary.BusinessObjects
 
         public bool Update()
         {
-            string sql = "Update ProData Set Description = '" + _fields.Description.Replace("'", "`") + "' , CodeC = '" + _fields.CodeC.Replace("'", "`") + "' , DefStatus = '" + _fields.DefStatus.Replace("'", "''") + "', Serial = '" + _fields.Serial.ToString().Replace("'", "''") + "' Where ID = '" + _fields.Id.Replace("'", "''") + "'";
+            string sql = "Update ProData Set Description = '" + _fields.Description.Replace("'", "`") + "' , CodeC = '" + _fields.CodeC.Replace("'", "`") + "' , DefStatus = '" + _fields.DefStatus.Replace("'", "''") + "', Serial = '" + _fields.Serial.Replace("'", "''") + "' Where ID = '" + _fields.Id.Replace("'", "''") + "'";
             return _DataLayer.ExecuteNonQuery(sql, null);
         }
 

@@ -75,8 +75,8 @@ namespace AutomationClassLibrary.BusinessObjects
 			string strQry = "Update RelaysSnaps Set " +
 				"Controller = '" + SqlText(_Fields.Controller.Id) + "', " +
 				"RegDateTime = " + _DataLayer.dateMark() + _Fields.RegDateTime.ToString("yyyy-MM-dd HH:mm:ss") + _DataLayer.dateMark() + ", " +
-				"Pin = '" + SqlText(_Fields.Pin.ToString()) + "', " +
-				"[Value] = '" + SqlText(_Fields.Value.ToString()) + "', " +
+				"Pin = '" + SqlText(_Fields.Pin) + "', " +
+				"[Value] = '" + SqlText(_Fields.Value) + "', " +
 				"ms = " + _Fields.ms.ToString(System.Globalization.CultureInfo.InvariantCulture) + ", " +
 				"replays = " + _Fields.replays.ToString(System.Globalization.CultureInfo.InvariantCulture) + 
                 " Where id = '" + 
@@ -207,7 +207,7 @@ namespace AutomationClassLibrary.BusinessObjects
 				// The value is stored as text into a Double column, and DataRow converts it. A
 				// non-numeric value throws here.
 				dr["Value"] = dt1.Rows[Cnt]["Value"].ToString();
-				dr["RegDateTime"] =  (DateTime) dt1.Rows[Cnt]["RegDateTime"];
+				dr["RegDateTime"] = dt1.Rows[Cnt]["RegDateTime"];
 				tmpDt.Rows.Add(dr);
 			}
 			return tmpDt;
@@ -407,7 +407,7 @@ namespace AutomationClassLibrary.BusinessObjects
                 DataTable dtmpDt = _DataLayer.ReadDataTable(strQry, "", "");
                 double Avn = 0;
                 if (dtmpDt.Rows.Count > 0)
-                    Avn = Convert.ToDouble(dtmpDt.Rows[(int)Convert.ToInt16(dtmpDt.Rows.Count / 2)][0]);
+                    Avn = Convert.ToDouble(dtmpDt.Rows[dtmpDt.Rows.Count / 2][0]);
 
                 // The Global query has no time bound.
                 strQry = "SELECT [Value] FROM (SELECT Top " + periods.ToString() +
@@ -415,11 +415,11 @@ namespace AutomationClassLibrary.BusinessObjects
                 DataTable dtmpDtG = _DataLayer.ReadDataTable(strQry, "", "");
                 double Avt = 0;
                 if (dtmpDtG.Rows.Count > 0)
-                    Avt = Convert.ToDouble(dtmpDtG.Rows[(int)Convert.ToInt16(dtmpDtG.Rows.Count / 2)][0]);
+                    Avt = Convert.ToDouble(dtmpDtG.Rows[dtmpDtG.Rows.Count / 2][0]);
 
                 DataRow drtmpDt = tmpDt.NewRow();
-                drtmpDt["Description"] = "Average Median (" + Convert.ToInt16(dtmpDt.Rows.Count / 2).ToString() + "th value)";
-                if (Pin.Count > 1) drtmpDt["Description"] = Pin[Cnt] + " " + drtmpDt["Description"]?.ToString();
+                drtmpDt["Description"] = "Average Median (" + (dtmpDt.Rows.Count / 2).ToString() + "th value)";
+                if (Pin.Count > 1) drtmpDt["Description"] = Pin[Cnt] + " " + drtmpDt["Description"];
                 drtmpDt["Period"] = Avn;
                 drtmpDt["Global"] = Avt;
                 tmpDt.Rows.Add(drtmpDt);
@@ -441,7 +441,7 @@ namespace AutomationClassLibrary.BusinessObjects
 
                 drtmpDt = tmpDt.NewRow();
                 drtmpDt["Description"] = "Average Mode (more often value)";
-                if(Pin.Count > 1) drtmpDt["Description"] = Pin[Cnt] + " " + drtmpDt["Description"]?.ToString();
+                if(Pin.Count > 1) drtmpDt["Description"] = Pin[Cnt] + " " + drtmpDt["Description"];
                 drtmpDt["Period"] = Avn;
                 drtmpDt["Global"] = Avt;
                 tmpDt.Rows.Add(drtmpDt);
@@ -457,7 +457,7 @@ namespace AutomationClassLibrary.BusinessObjects
                 drtmpDt["Description"] = "Average range (Max - Min)";
                 drtmpDt["Period"] = 0;
                 drtmpDt["Global"] = 0;
-                if (Pin.Count > 1) drtmpDt["Description"] = Pin[Cnt] + " " + drtmpDt["Description"]?.ToString();
+                if (Pin.Count > 1) drtmpDt["Description"] = Pin[Cnt] + " " + drtmpDt["Description"];
                 // Max or min is DBNull when no rows match, so Convert throws and the row keeps 0.
                 try
                 {
@@ -481,7 +481,7 @@ namespace AutomationClassLibrary.BusinessObjects
                 drtmpDt["Description"] = "Max";
                 drtmpDt["Period"] = 0;
                 drtmpDt["Global"] = 0;
-                if (Pin.Count > 1) drtmpDt["Description"] = Pin[Cnt] + " " + drtmpDt["Description"]?.ToString();
+                if (Pin.Count > 1) drtmpDt["Description"] = Pin[Cnt] + " " + drtmpDt["Description"];
                 try
                 {
                     drtmpDt["Period"] = Convert.ToDouble(maDt.Rows[0][0]);
@@ -504,7 +504,7 @@ namespace AutomationClassLibrary.BusinessObjects
                 drtmpDt["Description"] = "Min";
                 drtmpDt["Period"] = 0;
                 drtmpDt["Global"] = 0;
-                if (Pin.Count > 1) drtmpDt["Description"] = Pin[Cnt] + " " + drtmpDt["Description"]?.ToString();
+                if (Pin.Count > 1) drtmpDt["Description"] = Pin[Cnt] + " " + drtmpDt["Description"];
                 try
                 {
                     drtmpDt["Period"] = Convert.ToDouble(maDt.Rows[0][1]);

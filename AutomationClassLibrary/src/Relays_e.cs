@@ -49,7 +49,7 @@ namespace AutomationClassLibrary.BusinessObjects
 
         public bool Update()
         {
-            string sql = "Update Relays Set Comments = '" + _Fields.Comments.Replace("'", "`") + "', Description = '" + _Fields.Description.ToString().Replace("'", "`") + "', Controller = '" + _Fields.Controller.Id.ToString().Replace("'", "''") + "', SLeft = " + _Fields.SLeft.ToString() + ", STop = " + _Fields.STop.ToString() + ", SWidth = " + _Fields.SWidth.ToString() + ", SHeight = " + _Fields.SHeight.ToString() + ", Pin = '" + _Fields.Pin.id.ToString().Replace("'", "''") + "', Clickable = '" + _Fields.Clickable.ToString().Replace("'", "''") + "', OnClick = '" + _Fields.OnClick.ToString().Replace("'", "`") + "' Where id = '" + _Fields.Id.Replace("'", "''") + "'";
+            string sql = "Update Relays Set Comments = '" + _Fields.Comments.Replace("'", "`") + "', Description = '" + _Fields.Description.Replace("'", "`") + "', Controller = '" + _Fields.Controller.Id.Replace("'", "''") + "', SLeft = " + _Fields.SLeft.ToString() + ", STop = " + _Fields.STop.ToString() + ", SWidth = " + _Fields.SWidth.ToString() + ", SHeight = " + _Fields.SHeight.ToString() + ", Pin = '" + _Fields.Pin.id.Replace("'", "''") + "', Clickable = '" + _Fields.Clickable.Replace("'", "''") + "', OnClick = '" + _Fields.OnClick.Replace("'", "`") + "' Where id = '" + _Fields.Id.Replace("'", "''") + "'";
             if (_DataLayer.ExecuteNonQuery(sql, null))
                 if (_DataLayer.ExecuteNonQuery("Update Relays Set PictureOn = @img  Where ID = '" + _Fields.Id.Replace("'", "''") + "'", _Fields.pictureOn))
                     if (_DataLayer.ExecuteNonQuery("Update Relays Set PictureOff = @img  Where ID = '" + _Fields.Id.Replace("'", "''") + "'", _Fields.pictureOff))

@@ -51,8 +51,8 @@ namespace AutomationClassLibrary.BusinessObjects
         {
             string _SQLString;
             //Ενημέρωση
-            _SQLString = "Update SensorType Set " + "Comments = '" + _Fields.Comments.Replace("'", "`") + "', " + "Gauge = '" + _Fields.Gauge.id.ToString().Replace("'", "`")
-                + "', " + "Description = '" + _Fields.Description.ToString().Replace("'", "`") + "', " + "Calibration = '" + _Fields.Calibration.ToString().Replace("'", "`") + "' , " + "MaxValue = " + _Fields.MaxValue.ToString(System.Globalization.CultureInfo.InvariantCulture) + ", " + "MinValue = " + _Fields.MinValue.ToString(System.Globalization.CultureInfo.InvariantCulture) + " Where id = '" + _Fields.Id.Replace("'", "''") + "'";
+            _SQLString = "Update SensorType Set " + "Comments = '" + _Fields.Comments.Replace("'", "`") + "', " + "Gauge = '" + _Fields.Gauge.id.Replace("'", "`")
+                + "', " + "Description = '" + _Fields.Description.Replace("'", "`") + "', " + "Calibration = '" + _Fields.Calibration.Replace("'", "`") + "' , " + "MaxValue = " + _Fields.MaxValue.ToString(System.Globalization.CultureInfo.InvariantCulture) + ", " + "MinValue = " + _Fields.MinValue.ToString(System.Globalization.CultureInfo.InvariantCulture) + " Where id = '" + _Fields.Id.Replace("'", "''") + "'";
             return _DataLayer.ExecuteNonQuery(_SQLString);
         }
 

@@ -45,7 +45,7 @@ namespace AutomationClassLibrary.BusinessObjects
             alphaFrameWork.Code cd = new alphaFrameWork.Code();
             // Calibration runs the sensor type's formula on the raw value and its ms timing; the
             // result comes back as text.
-            string ValueAfterCal = cd.RunFunction(sensorType.Fields.Calibration.ToString(), _Fields.IOTValue, _Fields.IOTms);
+            string ValueAfterCal = cd.RunFunction(sensorType.Fields.Calibration, _Fields.IOTValue, _Fields.IOTms);
             // Substring throws when the result is shorter than 10 characters, and the empty catch
             // lets such short results go on to parsing.
             try
@@ -84,7 +84,7 @@ namespace AutomationClassLibrary.BusinessObjects
             //Read Alarm
             try
             {
-                if (cd.RunFunction(sensor.Fields.Alarm.ToString(), _Fields.Value, -1).Equals("true"))
+                if (cd.RunFunction(sensor.Fields.Alarm, _Fields.Value, -1).Equals("true"))
                     _Fields.Alarm = 1;
                 else
                     _Fields.Alarm = 0;
@@ -130,7 +130,7 @@ namespace AutomationClassLibrary.BusinessObjects
             if (str.Length > 0) return str;
 
             alphaFrameWork.Code cd = new alphaFrameWork.Code();
-            string ValueAfterCal = cd.RunFunction(sensorType.Fields.Calibration.ToString(), _Fields.IOTValue, _Fields.IOTms);
+            string ValueAfterCal = cd.RunFunction(sensorType.Fields.Calibration, _Fields.IOTValue, _Fields.IOTms);
             try
             {
                 if (ValueAfterCal.Substring(0, 10).Equals("Error Line") || ValueAfterCal.Substring(0, 10).Equals("Can't load"))
@@ -163,7 +163,7 @@ namespace AutomationClassLibrary.BusinessObjects
             //Read Alarm
             try
             {
-                if (cd.RunFunction(sensor.Fields.Alarm.ToString(), _Fields.Value, -1).Equals("true"))
+                if (cd.RunFunction(sensor.Fields.Alarm, _Fields.Value, -1).Equals("true"))
                     _Fields.Alarm = 1;
                 else
                     _Fields.Alarm = 0;

@@ -350,7 +350,7 @@ namespace AutomationClassLibrary.BusinessObjects
                 workRow = dttable.NewRow();
                 workRow["dt"] = ((DateTime)GraphTable.Rows[i]["RegDateTime"]).ToString("h:m tt ddd");
                 workRow["Value"] = GraphTable.Rows[i]["Value"].ToString();
-                workRow["RegDateTime"] = (DateTime)GraphTable.Rows[i]["RegDateTime"];
+                workRow["RegDateTime"] = GraphTable.Rows[i]["RegDateTime"];
                 dttable.Rows.Add(workRow);
             }
             return dttable;
@@ -482,17 +482,17 @@ namespace AutomationClassLibrary.BusinessObjects
                 DataTable dd = _DataLayer.ReadDataTable(_sqlcommand);
                 double d = 0;
                 if (dd.Rows.Count > 0)
-                    d = Convert.ToDouble(dd.Rows[(int)Convert.ToInt16(dd.Rows.Count / 2)][0]);
+                    d = Convert.ToDouble(dd.Rows[dd.Rows.Count / 2][0]);
 
                 _sqlcommand = "SELECT [Value] FROM (SELECT Top " + periods.ToString() + " [Value] FROM SensorsSnaps Where Controller = '" + Literal(Controller) + "' And Pin Like '" + Literal(Pin[ii]) + "' Order By RegDateTime Desc) As TableSS Order By [Value]";
                 DataTable dd0 = _DataLayer.ReadDataTable(_sqlcommand);
                 double d0 = 0;
                 if (dd0.Rows.Count > 0)
-                    d0 = Convert.ToDouble(dd0.Rows[(int)Convert.ToInt16(dd0.Rows.Count / 2)][0]);
+                    d0 = Convert.ToDouble(dd0.Rows[dd0.Rows.Count / 2][0]);
 
                 DataRow workRow;
                 workRow = dttable.NewRow();
-                workRow["Description"] = "Average Median (" + Convert.ToInt16(dd.Rows.Count / 2).ToString() + "th value)";
+                workRow["Description"] = "Average Median (" + (dd.Rows.Count / 2).ToString() + "th value)";
 
                 if (Pin.Count > 1)
                     workRow["Description"] = Pin[ii] + " " + workRow["Description"];

@@ -53,17 +53,17 @@ namespace AutomationClassLibrary.BusinessObjects
         {
             string sql = "Update Sensors" +
              " Set Comments = " + "'" + _Fields.Comments.Replace("'", "`") + "'" +
-             " , Description = " + "'" + _Fields.Description.ToString().Replace("'", "`") + "'" +
-             " , Alarm = " + "'" + _Fields.Alarm.ToString().Replace("'", "`") + "'" +
-             " , Controller = " + "'" + SqlText(_Fields.Controller.Id.ToString()) + "'" +
-             " , SensorType = " + "'" + SqlText(_Fields.SensorType.Id.ToString()) + "'" +
+             " , Description = " + "'" + _Fields.Description.Replace("'", "`") + "'" +
+             " , Alarm = " + "'" + _Fields.Alarm.Replace("'", "`") + "'" +
+             " , Controller = " + "'" + SqlText(_Fields.Controller.Id) + "'" +
+             " , SensorType = " + "'" + SqlText(_Fields.SensorType.Id) + "'" +
              " , SLeft = " + _Fields.SLeft.ToString() +
              " , STop = " + _Fields.STop.ToString() +
              " , SWidth = " + _Fields.SWidth.ToString() +
              " , SHeight = " + _Fields.SHeight.ToString() +
              " , Filter = " + _Fields.Filter.ToString().Replace(",", ".") +
-             " , Pin = " + "'" + SqlText(_Fields.Pin.id.ToString()) + "'" +
-             " , Theme = " + "'" + SqlText(_Fields.Theme.id.ToString()) + "'" +
+             " , Pin = " + "'" + SqlText(_Fields.Pin.id) + "'" +
+             " , Theme = " + "'" + SqlText(_Fields.Theme.id) + "'" +
              " Where id = '" + SqlText(_Fields.Id) + "'";
             return _DataLayer.ExecuteNonQuery(sql);
         }
@@ -107,7 +107,7 @@ namespace AutomationClassLibrary.BusinessObjects
                 _Fields.STop = (int)dt.Rows[i]["STop"];
                 _Fields.SWidth = (int)dt.Rows[i]["SWidth"];
                 _Fields.SHeight = (int)dt.Rows[i]["SHeight"];
-                _Fields.Alarm = (dt.Rows[i]["Alarm"].ToString()).Replace("`", "'");
+                _Fields.Alarm = dt.Rows[i]["Alarm"].ToString().Replace("`", "'");
                 FilPin pin = new FilPin("%");
                 pin.Read(dt.Rows[i]["Pin"].ToString(), application);
                 _Fields.Pin.id = pin.Fields.id;

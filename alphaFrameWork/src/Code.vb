@@ -3,7 +3,7 @@ Imports System.CodeDom.Compiler
 Imports System.Windows.Forms
 Public Class Code
     Public Function CompileCode(MyCode As String, MyForm As Form, BO As String, EXE As String, Optional NoErrorMessage As Boolean = False, Optional CreateDll As Boolean = False) As Boolean
-        If MyCode.ToString().Trim().Length = 0 Then Return True
+        If MyCode.Trim().Length = 0 Then Return True
         Dim aCodeDomProvider As CodeDom.Compiler.CodeDomProvider = CodeDom.Compiler.CodeDomProvider.CreateProvider("CSharp")
         Dim objCompilerParametrs As New System.CodeDom.Compiler.CompilerParameters
         objCompilerParametrs = ReferenceSection(objCompilerParametrs, BO, EXE)

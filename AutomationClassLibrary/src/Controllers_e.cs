@@ -41,8 +41,7 @@ namespace AutomationClassLibrary.BusinessObjects
             // Update fails, the new row is deleted again, so no row is left with only an Id.
             string SQLString = "Insert Into Controllers (Id) Values ('" + SqlText(_Fields.Id) + "')";
 
-            bool a = _DataLayer.ExecuteNonQuery(SQLString, null, new TalvinoSqlServer().GetConnectionString(application), new TalvinoSqlServer().GetDatabaseEngine(application));
-            if (a)
+            if (_DataLayer.ExecuteNonQuery(SQLString, null, new TalvinoSqlServer().GetConnectionString(application), new TalvinoSqlServer().GetDatabaseEngine(application)))
             {
                 if (Update(application)) return true;
                 else
@@ -98,7 +97,6 @@ namespace AutomationClassLibrary.BusinessObjects
 
         public int Read(string idToFind, string application)
         {
-            AlphaFramework cl = new AlphaFramework();
             string SQLString = "SELECT "
                             + "id, "
                             + "Description, "

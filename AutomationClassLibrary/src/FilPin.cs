@@ -160,7 +160,7 @@ namespace AutomationClassLibrary.BusinessObjects
             if (oper.Read(idToFind, application) > 0)
             {
                 _fields = oper.Fields;
-                return ""; ;
+                return "";
             }
             else
                 return _s.G(5);

@@ -104,8 +104,7 @@ namespace AutomationClassLibrary.BusinessObjects
 
         public void ExecDesition(string Application = "", string BO = "", string EXE = "")
         {
-            List<string> codes = new List<string>();
-            codes = ReadZoomExec(Application);
+            List<string> codes = ReadZoomExec(Application);
 
             Code megaCode = new Code();
             
@@ -268,8 +267,7 @@ namespace AutomationClassLibrary.BusinessObjects
             try
             {
                 string sql = "Select * From ProData Where ID = '" + idToFind.Replace("'", "''") + "'";
-                System.Data.DataTable dt = new System.Data.DataTable();
-                dt = _DataLayer.ReadDataTable(sql);
+                System.Data.DataTable dt = _DataLayer.ReadDataTable(sql);
 
                 for (int i = 0; i < dt.Rows.Count; i++)
                 {
@@ -282,9 +280,8 @@ namespace AutomationClassLibrary.BusinessObjects
 
                 return dt.Rows.Count;
             }
-            catch (Exception ex)
+            catch
             {
-                string m = ex.Message;
                 return -1;
             }
         }

@@ -96,7 +96,6 @@ namespace AutomationClassLibrary.BusinessObjects
 		/// </summary>
 		public int Read(string idToFind)
 		{
-			AlphaFramework af = new AlphaFramework();
 			string strQry = "SELECT id, Controller, RegDateTime, Pin, [Value], ms, replays FROM RelaysSnaps Where Id = '" + SqlText(idToFind) + "'";
 			DataTable dt = _DataLayer.ReadDataTable(strQry,"","");
 			for (int Cnt = 0; Cnt < dt.Rows.Count; Cnt ++)

@@ -71,7 +71,6 @@ namespace AutomationClassLibrary.BusinessObjects
 
         public int Read(string idToFind, string application)
         {
-            AlphaFramework af = new AlphaFramework();
             string sql = "SELECT * FROM Relays Where Id = '" + idToFind.Replace("'", "''") + "'";
             DataTable dt = _DataLayer.ReadDataTable(sql, new TalvinoSqlServer().GetConnectionString(application), new TalvinoSqlServer().GetDatabaseEngine(application));
 

@@ -66,7 +66,6 @@ namespace AutomationClassLibrary.BusinessObjects
 
         public int Read(string idToFind,string application)
         {
-            alphaFrameWork.AlphaFramework alphaFramework = new alphaFrameWork.AlphaFramework();
             string _SQLString;
             _SQLString = "" +
                 "SELECT id, Description, Comments, Calibration, Gauge, MaxValue, MinValue " +

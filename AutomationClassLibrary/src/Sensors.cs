@@ -154,7 +154,7 @@ namespace AutomationClassLibrary.BusinessObjects
             if (oper.Read(idToFind, application) > 0)
             {
                 _Fields = oper.Fields;
-                return ""; ;
+                return "";
             }
             else
                 return _s.G(5);

@@ -66,7 +66,6 @@ namespace AutomationClassLibrary.BusinessObjects
 
         public int Read(string idToFind)
         {
-            alphaFrameWork.AlphaFramework alpha = new alphaFrameWork.AlphaFramework();
             String _sqlcommand = "SELECT id, Controller, RegDateTime, Pin, [Value], IOTValue, IOTms, Alarm, Comments FROM SensorsSnaps Where Id = '" + Literal(idToFind) + "'";
 
             DataTable RecTable = _DataLayer.ReadDataTable(_sqlcommand);
@@ -305,7 +304,6 @@ namespace AutomationClassLibrary.BusinessObjects
 
         public DataTable ReadDatesDistinct(int recs, string pin)
         {
-            string dm = new alphaFrameWork.datalayer().dateMark();
             string _sqlcommand = "SELECT TOP("+recs.ToString()+") YearMonthDay, Description, MIN(Value) AS MinValue, MAX(Value) AS MaxValue " +
                                     "FROM ViewSensorsSnaps " +
                                     "WHERE(Pin LIKE '"+Literal(pin)+"') " +

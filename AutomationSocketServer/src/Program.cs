@@ -189,8 +189,6 @@ namespace AutomationSocketServer
             {
                 try
                 {
-                    byte[] bytes = new Byte[1024];
-
                     //GET LOCAL ADDRESS 
 
                     IPHostEntry ipHostInfo = Dns.Resolve(Dns.GetHostName());
@@ -355,7 +353,7 @@ namespace AutomationSocketServer
                     Socket handler = (Socket)ar.AsyncState;
 
                     // Complete sending the data to the remote device.  
-                    int bytesSent = handler.EndSend(ar);
+                    handler.EndSend(ar);
 
                     handler.Shutdown(SocketShutdown.Both);
                     handler.Close();
